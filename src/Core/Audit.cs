@@ -426,7 +426,7 @@ namespace Zenretra.Core
         }
 
         /// <summary>Convenience: log a change to a bill right now, with its copy and seal.</summary>
-        public static void Invoice(string action, long id, string details, string before = null)
+        public static void Invoice(string action, long id, string details = null, string before = null)
         {
             // Builds the copy and fingerprint from the bill's current saved state, so it must be
             // called after the change has been written.

@@ -5,8 +5,8 @@ using System.Windows.Forms;
 
 namespace Zenretra.Reports
 {
-    public enum ColKind { Text, Number, Qty, Date }
+    public enum ColKind { Text, Number, Qty, Date, Money = Number }
     public enum OpType { Text, Line, Fill, Rect }
-    public enum RowKind { Normal, Subtotal, Total, Heading }
+    public enum RowKind { Normal, Subtotal, Total, Heading, Alert }
 
 }

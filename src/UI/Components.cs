@@ -136,7 +136,7 @@ namespace Zenretra.UI
         readonly Color _c;
         readonly List<double> _spark;
         readonly bool _neg;
-        public KpiCard(string label, string value, string trend, int dir, Color accent, string glyph, List<double> spark, bool negative = false)
+        public KpiCard(string label, string value, string trend, int dir, Color accent, string glyph, List<double> spark = null, bool negative = false)
         {
             // A null spark list becomes an empty one, so OnPaint can read Count without a null
             // check.

@@ -449,6 +449,7 @@ namespace Zenretra.UI
             if (k == RowKind.Total) { e.CellStyle.Font = Ui.Bold; e.CellStyle.BackColor = Color.FromArgb(226, 232, 240); }
             else if (k == RowKind.Subtotal) { e.CellStyle.Font = Ui.Bold; e.CellStyle.BackColor = Color.FromArgb(241, 245, 249); }
             else if (k == RowKind.Heading) { e.CellStyle.Font = Ui.Bold; e.CellStyle.ForeColor = Color.FromArgb(28, 41, 112); }
+            else if (k == RowKind.Alert) e.CellStyle.Font = Ui.Bold;
             // Runs after the row-kind styling, so "CANCELLED" anywhere in a cell turns it red,
             // even on a heading row.
             var cell = Convert.ToString(e.Value);

@@ -1,0 +1,157 @@
+Option Explicit On
+
+Namespace Branolio
+Public Class Form2
+
+#Region "フォームロード"
+    Private Sub Form2_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Load runs again on every ShowDialog, so the score and the list are rebuilt each time.
+        Dim i As Integer
+        Dim Item As ListViewItem
+
+        Saiten()
+
+        ListView1.Items.Clear()
+        For i = 1 To Cnt
+            Item = New ListViewItem(CStr(i))
+            Item.SubItems.Add(Enzan(i))
+            Item.SubItems.Add(Mondai(i))
+            Item.SubItems.Add(String.Format("{0:####}", Kaitou(i)))
+            ' As on the printout, the right answer is shown only for a wrong row.
+            If Hantei(i) = "×" Then
+                Item.SubItems.Add(String.Format("{0:####}", Seikai(i)))
+            Else
+                Item.SubItems.Add("")
+            End If
+            Item.SubItems.Add(Hantei(i))
+            Item.SubItems.Add(CStr(Jikan(i)))
+            Item.SubItems.Add(String.Format("{0:####}", Tokuten(i)))
+            ListView1.Items.Add(Item)
+        Next i
+
+        Label1.Text = Goukei & " 点"
+        Label2.Text = Cnt & " 問中 " & Seikaisuu() & " 問正解"
+        Button1.Enabled = (Cnt > 0)
+        Button2.Enabled = (Cnt > 0)
+    End Sub
+#End Region
+
+#Region "採点"
+    ''' <summary>
+    ''' Goukei is the share of ○ in percent, 0 to 100, and 100 only when every row is right.
+    ''' Tokuten(i) is the rise of that share at row i, so the rows add up to Goukei; for example,
+    ''' 3 rows with ○ × ○ give 33, 0, 33 and Goukei 66. A × row gets 0.
+    ''' </summary>
+    Private Sub Saiten()
+        Dim i, k, Mae As Integer
+
+        Goukei = 0
+        k = 0
+        Mae = 0
+        For i = 1 To Cnt
+            If Hantei(i) = "○" Then k = k + 1
+            Tokuten(i) = (k * 100) \ Cnt - Mae
+            Mae = Mae + Tokuten(i)
+        Next i
+        If Cnt > 0 Then Goukei = (k * 100) \ Cnt
+    End Sub
+
+    Private Function Seikaisuu() As Integer
+        Dim i As Integer
+
+        Seikaisuu = 0
+        For i = 1 To Cnt
+            If Hantei(i) = "○" Then Seikaisuu = Seikaisuu + 1
+        Next i
+    End Function
+#End Region
+
+#Region "保存"
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Dim Dialog1 As SaveFileDialog = New SaveFileDialog()
+
+        Dialog1.FileName = ""
+        Dialog1.InitialDirectory = Application.StartupPath
+        Dialog1.Filter = "算数ファイル(*.csv)|*.csv|すべてのファイル(*.*)|*.*"
+        Dialog1.FilterIndex = 1
+        Dialog1.DefaultExt = "csv"
+        Dialog1.AddExtension = True
+        Dialog1.Title = "保存するファイル名を入力してください"
+        Dialog1.RestoreDirectory = True
+
+        If Dialog1.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+            SaveFile(Dialog1.FileName)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes rows 1 to Cnt as six fields in the order that Form1's 過去の成績を開く reads back,
+    ''' for example "たし算","12 ＋ 34 ",46,46,"○",3. Tokuten is not saved; Load recomputes it.
+    ''' </summary>
+    Friend Sub SaveFile(ByVal FName As String)
+        Dim f, i As Integer
+
+        f = FreeFile()
+        Microsoft.VisualBasic.FileOpen(f, FName, OpenMode.Output)
+        For i = 1 To Cnt
+            WriteLine(f, Enzan(i), Mondai(i), Seikai(i), Kaitou(i), Hantei(i), Jikan(i))
+        Next i
+        FileClose(f)
+    End Sub
+#End Region
+
+#Region "印刷"
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+        ' With no rows the page count would be 0 and the preview would never end.
+        If Cnt > 0 Then
+            Print.Show()
+            InsatsuBotan()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Mono's PrintPreviewDialog draws its toolbar with a ToolBar whose print button only writes
+    ''' "do print here" to the console. Its first button is hooked here so that it prints Print's
+    ''' document. On Windows the dialog uses a ToolStrip, no ToolBar is found and nothing changes.
+    ''' </summary>
+    Private Sub InsatsuBotan()
+        Dim c As Control
+
+        For Each c In Print.PrintPreviewDialog1.Controls
+            If TypeOf c Is ToolBar Then
+                RemoveHandler CType(c, ToolBar).ButtonClick, AddressOf ToolBar_ButtonClick
+                AddHandler CType(c, ToolBar).ButtonClick, AddressOf ToolBar_ButtonClick
+            End If
+        Next
+    End Sub
+
+    Private Sub ToolBar_ButtonClick(ByVal sender As Object, ByVal e As ToolBarButtonClickEventArgs)
+        If CType(sender, ToolBar).Buttons.IndexOf(e.Button) = 0 Then
+            Print.PrintDocument1.Print()
+        End If
+    End Sub
+#End Region
+
+#Region "閉じる"
+    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+        Me.Close()
+    End Sub
+
+    Private Sub Form2_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        Dim i As Integer
+
+        ' At the end of a run (or after opening a file when no run is going) the next run starts
+        ' again at 第1問. A look in the middle of a run keeps Cnt. Hantei is cleared so that
+        ' 現在の成績 can tell a row that is not judged yet.
+        If Cnt >= MondaiSuu Then
+            Cnt = 0
+            MondaiSuu = 0
+            For i = 0 To UBound(Hantei)
+                Hantei(i) = ""
+            Next i
+        End If
+    End Sub
+#End Region
+
+End Class
+End Namespace

@@ -1,0 +1,94 @@
+/*
+ * The design choice kept per user, the icon fallback text, and the order of section cards.
+ * AppConfig writes under the application-data folder, so the tests point it at a temp folder
+ * first (XDG_CONFIG_HOME under Mono) and refuse to run against any other folder. Drawing text and
+ * creating controls needs a display under Mono (xvfb-run).
+ */
+using System;
+using System.Drawing;
+using System.IO;
+using System.Windows.Forms;
+using Xunit;
+using Zenretra.Core;
+using Zenretra.UI;
+
+namespace Branolio.Tests
+{
+    public class UiDrawTests
+    {
+        static void TempConfig()
+        {
+            string tmp = Path.GetFullPath(Path.GetTempPath());
+            if (!Path.GetFullPath(AppConfig.ConfigDir).StartsWith(tmp, StringComparison.OrdinalIgnoreCase))
+                Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(tmp, "branolio-tests-" + Guid.NewGuid().ToString("N")));
+            Assert.StartsWith(tmp, Path.GetFullPath(AppConfig.ConfigDir), StringComparison.OrdinalIgnoreCase);
+        }
+
+        [Fact]
+        public void SaveFor_keeps_each_users_design()
+        {
+            TempConfig();
+            string a = "Ram" + Guid.NewGuid().ToString("N").Substring(0, 6), b = "Sita" + Guid.NewGuid().ToString("N").Substring(0, 6);
+            try
+            {
+                Skin.SaveFor(a, true);
+                Assert.True(Skin.Classic);
+                Skin.SaveFor(b, false);
+                Assert.False(Skin.Classic);
+
+                Skin.LoadFor(a.ToUpperInvariant());   // usernames are case-insensitive
+                Assert.True(Skin.Classic);
+                Skin.LoadFor(b);
+                Assert.False(Skin.Classic);
+                Skin.LoadFor("nobody" + b);            // nothing stored: Modern
+                Assert.False(Skin.Classic);
+            }
+            finally { Skin.Classic = false; }
+        }
+
+        static int Inked(string fallback)
+        {
+            using (Bitmap bmp = new Bitmap(48, 48))
+            {
+                using (Graphics g = Graphics.FromImage(bmp))
+                {
+                    g.Clear(Color.White);
+                    Icons.Draw(g, "\uE7BA", fallback, new Rectangle(0, 0, 48, 48), Color.Black, 14f);
+                }
+                int n = 0;
+                for (int x = 0; x < bmp.Width; x++)
+                    for (int y = 0; y < bmp.Height; y++)
+                        if (bmp.GetPixel(x, y).ToArgb() != Color.White.ToArgb()) n++;
+                return n;
+            }
+        }
+
+        [Fact]
+        public void Draw_without_icon_font_draws_the_fallback_text()
+        {
+            // Only meaningful where Segoe MDL2 Assets is not installed (Linux/Mono).
+            if (Icons.Available) return;
+            Assert.True(Inked("!") > 0);
+            Assert.Equal(0, Inked(string.Empty));
+        }
+
+        [Fact]
+        public void Sections_stack_in_the_order_added()
+        {
+            Panel body = new Panel { Size = new Size(800, 2000) };
+            Panel first = Section.Auto("Data folder", new FlowLayoutPanel());
+            Panel second = Section.Make("Backups", new Panel(), 120);
+            Panel third = Section.Auto("Appearance", new FlowLayoutPanel());
+            body.Controls.Add(first);
+            body.Controls.Add(Section.Gap());
+            body.Controls.Add(second);
+            body.Controls.Add(Section.Gap());
+            body.Controls.Add(third);
+            body.PerformLayout();
+
+            Assert.Equal(0, first.Top);
+            Assert.True(first.Bottom < second.Top);
+            Assert.True(second.Bottom < third.Top);
+        }
+    }
+}
