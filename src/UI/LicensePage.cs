@@ -59,7 +59,7 @@ namespace Zenretra.UI
             string st = License.StateText();
             _state.Text = st.Length > 0 ? char.ToUpper(st[0]) + st.Substring(1) : st;
             if (License.IsTrial)
-                _expiry.Text = "Free trial: " + License.TrialDaysLeft + " days left.";
+                _expiry.Text = "Trial days left: " + License.TrialDaysLeft;
             else if (License.Expires.HasValue)
                 _expiry.Text = "Licence valid until " + License.Expires.Value.ToString("yyyy-MM-dd") + " (" + NepaliDate.ToBS(License.Expires.Value) + " BS)  -  "
                     + (License.DaysLeft >= 0 ? License.DaysLeft + " days left." : "expired " + (-License.DaysLeft) + " days ago.");
