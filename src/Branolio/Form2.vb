@@ -105,19 +105,21 @@ Public Class Form2
         ' With no rows the page count would be 0 and the preview would never end.
         If Cnt > 0 Then
             Print.Show()
-            InsatsuBotan()
+            RemoveHandler Print.PrintPreviewDialog1.Load, AddressOf InsatsuBotan
+            AddHandler Print.PrintPreviewDialog1.Load, AddressOf InsatsuBotan
         End If
     End Sub
 
     ''' <summary>
-    ''' Mono's PrintPreviewDialog draws its toolbar with a ToolBar whose print button only writes
-    ''' "do print here" to the console. Its first button is hooked here so that it prints Print's
-    ''' document. On Windows the dialog uses a ToolStrip, no ToolBar is found and nothing changes.
+    ''' Mono's PrintPreviewDialog draws its toolbar with a ToolBar (made anew with each window
+    ''' handle) whose print button only writes "do print here" to the console. When the preview
+    ''' loads, its first button is hooked so that it prints Print's document. On Windows the
+    ''' dialog uses a ToolStrip, no ToolBar is found and nothing changes.
     ''' </summary>
-    Private Sub InsatsuBotan()
+    Private Sub InsatsuBotan(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim c As Control
 
-        For Each c In Print.PrintPreviewDialog1.Controls
+        For Each c In CType(sender, Form).Controls
             If TypeOf c Is ToolBar Then
                 RemoveHandler CType(c, ToolBar).ButtonClick, AddressOf ToolBar_ButtonClick
                 AddHandler CType(c, ToolBar).ButtonClick, AddressOf ToolBar_ButtonClick
@@ -126,9 +128,41 @@ Public Class Form2
     End Sub
 
     Private Sub ToolBar_ButtonClick(ByVal sender As Object, ByVal e As ToolBarButtonClickEventArgs)
-        If CType(sender, ToolBar).Buttons.IndexOf(e.Button) = 0 Then
-            Print.PrintDocument1.Print()
-        End If
+        If CType(sender, ToolBar).Buttons.IndexOf(e.Button) = 0 Then Insatsu()
+    End Sub
+
+    ''' <summary>
+    ''' Print's PrintPage disposes e.Graphics after the last page, and Mono's printer output still
+    ''' uses it there (a crash in cairo_show_page). So Print's document first draws its pages
+    ''' into images, as the preview does, and those images are sent to the chosen printer.
+    ''' </summary>
+    Private Sub Insatsu()
+        Dim Moto As System.Drawing.Printing.PrintDocument = Print.PrintDocument1
+        Dim Mae As System.Drawing.Printing.PrintController = Moto.PrintController
+        Dim pc As New System.Drawing.Printing.PreviewPrintController()
+        Dim pd As New System.Drawing.Printing.PrintDocument()
+
+        Moto.PrintController = pc
+        Moto.Print()
+        Moto.PrintController = Mae
+        Gazou = pc.GetPreviewPageInfo()
+        GazouNo = 0
+
+        pd.PrinterSettings.PrinterName = Moto.PrinterSettings.PrinterName
+        pd.DefaultPageSettings.PaperSize = Moto.DefaultPageSettings.PaperSize
+        pd.DocumentName = "算数・暗算テスト"
+        AddHandler pd.PrintPage, AddressOf Gazou_PrintPage
+        pd.Print()
+        pd.Dispose()
+    End Sub
+
+    Private Gazou() As System.Drawing.Printing.PreviewPageInfo
+    Private GazouNo As Integer
+
+    Private Sub Gazou_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+        e.Graphics.DrawImage(Gazou(GazouNo).Image, e.PageBounds)
+        GazouNo = GazouNo + 1
+        e.HasMorePages = (GazouNo < Gazou.Length)
     End Sub
 #End Region
 

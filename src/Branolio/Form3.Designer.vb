@@ -65,7 +65,6 @@ Partial Class Form3
         Me.NumericUpDown1.Name = "NumericUpDown1"
         Me.NumericUpDown1.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown1.TabIndex = 2
-        Me.NumericUpDown1.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown1.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Label2
@@ -85,7 +84,6 @@ Partial Class Form3
         Me.NumericUpDown2.Name = "NumericUpDown2"
         Me.NumericUpDown2.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown2.TabIndex = 4
-        Me.NumericUpDown2.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown2.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Label3
@@ -105,7 +103,6 @@ Partial Class Form3
         Me.NumericUpDown3.Name = "NumericUpDown3"
         Me.NumericUpDown3.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown3.TabIndex = 6
-        Me.NumericUpDown3.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown3.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Label4
@@ -125,7 +122,6 @@ Partial Class Form3
         Me.NumericUpDown4.Name = "NumericUpDown4"
         Me.NumericUpDown4.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown4.TabIndex = 8
-        Me.NumericUpDown4.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown4.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Label5
@@ -145,7 +141,6 @@ Partial Class Form3
         Me.NumericUpDown5.Name = "NumericUpDown5"
         Me.NumericUpDown5.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown5.TabIndex = 10
-        Me.NumericUpDown5.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown5.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Label6
@@ -165,7 +160,6 @@ Partial Class Form3
         Me.NumericUpDown6.Name = "NumericUpDown6"
         Me.NumericUpDown6.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown6.TabIndex = 12
-        Me.NumericUpDown6.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown6.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Label7
@@ -185,7 +179,6 @@ Partial Class Form3
         Me.NumericUpDown7.Name = "NumericUpDown7"
         Me.NumericUpDown7.Size = New System.Drawing.Size(56, 23)
         Me.NumericUpDown7.TabIndex = 14
-        Me.NumericUpDown7.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         Me.NumericUpDown7.Value = New Decimal(New Integer() {1, 0, 0, 0})
         '
         'Button1
