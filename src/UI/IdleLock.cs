@@ -80,8 +80,17 @@ namespace Zenretra.UI
             foreach (Form f in dialogs) try { f.Close(); } catch { }
             if (main == null) { SigningOut = false; return; }
             main.LoggedOut = true;
-            // after the modal loops of the closed dialogs have ended
-            main.BeginInvoke(new Action(delegate { main.Close(); }));
+            // Closed only once the modal loops of the closed dialogs have ended; closing it from
+            // inside one would leave the outer message loop running.
+            Timer wait = new Timer { Interval = 100 };
+            wait.Tick += delegate
+            {
+                foreach (Form f in Application.OpenForms) if (f != main && f.Modal) return;
+                wait.Stop();
+                wait.Dispose();
+                main.Close();
+            };
+            wait.Start();
         }
 
         private class Filter : IMessageFilter

@@ -121,6 +121,7 @@ namespace Zenretra.UI
                     TextBox u = dlg.Row("Username", Ui.Txt(200));
                     TextBox p = dlg.Row("Password", Ui.Reveal(Ui.Txt(200)));
                     dlg.SetOkText("Login");
+                    dlg.ActiveControl = u;
                     dlg.OnSave = delegate
                     {
                         Session s = null;

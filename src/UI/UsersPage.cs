@@ -15,7 +15,7 @@ namespace Zenretra.UI
         private DataGridView _grid;
 
         public UsersPage()
-            : base("Users & Roles", "At most " + UserService.MaxUsers + " users, deactivated ones included. The Admin (Owner) can do everything; an Accountant does what Permissions allow.")
+            : base("Users & Roles", "Up to " + UserService.MaxUsers + " users. The Admin (Owner) can do everything; an Accountant does what Permissions allow.")
         {
             _grid = Ui.Grid();
             _grid.CellDoubleClick += delegate(object s, DataGridViewCellEventArgs e) { if (e.RowIndex >= 0) Permissions(); };
