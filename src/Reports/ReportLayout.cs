@@ -167,6 +167,9 @@ namespace Zenretra.Reports
                         {
                             int n = 1;
                             while (n < word.Length && Width(cur + word.Substring(0, n + 1), size, bold) <= width) n++;
+                            // Break after a hyphen or slash when one fits ("B2083-" / "0001").
+                            int brk = word.Substring(0, n).LastIndexOfAny(new[] { '-', '/' });
+                            if (brk > 0 && brk + 1 < word.Length) n = brk + 1;
                             lines.Add(cur + word.Substring(0, n));
                             cur = string.Empty;
                             word = word.Substring(n);
@@ -284,10 +287,17 @@ namespace Zenretra.Reports
             {
                 int n = R.Columns.Count;
                 var lines = new List<string>[n];
+                var sizes = new float[n];
                 int most = 1;
                 for (int i = 0; i < n; i++)
                 {
-                    lines[i] = Wrap(R.Columns[i].Header, _cw[i] - 2 * Pad, Ft, true);
+                    // A header word wider than its column gets a smaller type before it is
+                    // broken ("Payment", not "Paymen" / "t").
+                    float avail = _cw[i] - 2 * Pad, fs = Ft;
+                    foreach (string word in (R.Columns[i].Header ?? string.Empty).Split(' ', '\n'))
+                        while (fs > 6f && Width(word, fs, true) > avail) fs -= 0.5f;
+                    sizes[i] = fs;
+                    lines[i] = Wrap(R.Columns[i].Header, avail, fs, true);
                     most = Math.Max(most, lines[i].Count);
                 }
                 float h = most * Lh(Ft) + 2 * Pad;
@@ -295,7 +305,7 @@ namespace Zenretra.Reports
                 Line(Left, Y, Right, Y, 0.5f);
                 for (int i = 0; i < n; i++)
                     for (int k = 0; k < lines[i].Count; k++)
-                        Text(lines[i][k], _cx[i] + Pad, Y + Pad + Ft * 0.93f + k * Lh(Ft), _cw[i] - 2 * Pad, Ft, true, R.Columns[i].RightAligned ? 1 : 0);
+                        Text(lines[i][k], _cx[i] + Pad, Y + Pad + Ft * 0.93f + k * Lh(Ft), _cw[i] - 2 * Pad, sizes[i], true, R.Columns[i].RightAligned ? 1 : 0);
                 Y += h;
                 Line(Left, Y, Right, Y, 0.5f);
             }

@@ -21,10 +21,24 @@ namespace Zenretra.Reports
             using (PrintDocument doc = Document(r))
             using (var dlg = new PrintPreviewDialog())
             {
+                // Mono's preview sizes its page images from PaperSize alone, ignoring Landscape,
+                // so a landscape report is previewed on a paper of swapped size; the print
+                // button goes back to the printer's settings.
+                PageSettings forPrint = (PageSettings)doc.DefaultPageSettings.Clone();
+                if (forPrint.Landscape && Type.GetType("Mono.Runtime") != null)
+                {
+                    PaperSize p = forPrint.PaperSize;
+                    doc.DefaultPageSettings.Landscape = false;
+                    doc.DefaultPageSettings.PaperSize = new PaperSize(p.PaperName, p.Height, p.Width);
+                }
+                PageSettings forPreview = doc.DefaultPageSettings;
                 dlg.Document = doc;
                 dlg.Text = "Print Preview - " + r.Title;
                 dlg.Width = 1000; dlg.Height = 760;
                 dlg.StartPosition = FormStartPosition.CenterScreen;
+                // Esc closes the preview, as it does the program's own dialogs.
+                dlg.KeyPreview = true;
+                dlg.KeyDown += delegate(object s, KeyEventArgs e) { if (e.KeyCode == Keys.Escape) dlg.Close(); };
                 // Mono's preview toolbar (a ToolBar, where .NET has a ToolStrip) only logs its
                 // print button, so the button is wired to the printer here.
                 foreach (Control c in dlg.Controls)
@@ -35,7 +49,9 @@ namespace Zenretra.Reports
                     {
                         if (!(e.Button.Tag is int) || (int)e.Button.Tag != 0) return;
                         doc.PrintController = new StandardPrintController();
-                        doc.Print();
+                        doc.DefaultPageSettings = forPrint;
+                        try { doc.Print(); }
+                        finally { doc.DefaultPageSettings = forPreview; }
                     };
                 }
                 dlg.ShowDialog(Form.ActiveForm);
