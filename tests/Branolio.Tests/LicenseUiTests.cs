@@ -34,8 +34,11 @@ namespace Branolio.Tests
                     {
                         foreach (Form f in new List<Form>(Forms()))
                         {
+                            // Only message boxes: a window another test left open (such as
+                            // the print progress) is not ActivateKey's.
                             FieldInfo text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
-                            shown.Add(text != null ? (string)text.GetValue(f) : f.Text);
+                            if (text == null) continue;
+                            shown.Add((string)text.GetValue(f));
                             f.Close();
                         }
                     };

@@ -2,8 +2,8 @@
  * The Bikram Sambat conversion on published anchors and month ends, and the licence rules: a
  * used-up trial or a clock set back refuses writes but still allows a backup, and a key of the
  * wrong form is refused. The licence files live in the config folder (XDG_CONFIG_HOME under
- * Mono), the ProgramData folder and the data folder; all three point at temp folders, and the
- * licence tests put the files back as they found them.
+ * Mono), the ProgramData folder and the data folder; TestEnv points all three at temp folders, and
+ * the licence tests put the files back as they found them.
  */
 using System;
 using System.Collections.Generic;
@@ -58,16 +58,6 @@ namespace Branolio.Tests
 
         // ---------------------------------------------------------------- licence
 
-        static bool InTemp(string path)
-        {
-            return path != null && Path.GetFullPath(path).StartsWith(Path.GetFullPath(Path.GetTempPath()), StringComparison.OrdinalIgnoreCase);
-        }
-
-        static string NewTemp(string name)
-        {
-            return Path.Combine(Path.GetTempPath(), "branolio-tests-" + Guid.NewGuid().ToString("N"), name);
-        }
-
         static string[] LicenceFiles()
         {
             return new[]
@@ -79,17 +69,12 @@ namespace Branolio.Tests
         }
 
         /// <summary>
-        /// Runs the body on temp folders with the licence files saved first and put back after,
-        /// so other tests keep their trial.
+        /// Runs the body on TestEnv's temp folders with the licence files saved first and put back
+        /// after, so other tests keep their trial.
         /// </summary>
         static void WithLicenceFiles(Action body)
         {
-            if (!InTemp(AppConfig.ConfigDir)) Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", NewTemp("config"));
-            if (!InTemp(Environment.GetEnvironmentVariable("ProgramData"))) Environment.SetEnvironmentVariable("ProgramData", NewTemp("programdata"));
-            Assert.True(InTemp(AppConfig.ConfigDir));
-            if (!InTemp(AppConfig.DataFolder)) AppConfig.DataFolder = NewTemp("data");
-            Directory.CreateDirectory(AppConfig.DataFolder);
-
+            TestEnv.Init();
             Dictionary<string, byte[]> saved = new Dictionary<string, byte[]>();
             foreach (string f in LicenceFiles()) saved[f] = File.Exists(f) ? File.ReadAllBytes(f) : null;
             try { body(); }
@@ -124,9 +109,7 @@ namespace Branolio.Tests
             {
                 License.Load();
                 Assert.False(License.ReadOnly);
-                string folder = CompanyService.Create("Licence Test " + Guid.NewGuid().ToString("N").Substring(0, 6), "", "", 2082);
-                App.Open(folder);
-                License.CheckCompany(App.Db);
+                TestEnv.NewCompany("Licence Test " + Guid.NewGuid().ToString("N").Substring(0, 6));   // signing in checks the company's licence
 
                 if (field == "trial_start") SetField(field, DateTime.Today.AddDays(-30).ToString("yyyy-MM-dd"));
                 else SetField(field, DateTime.Now.AddDays(3).ToString("yyyy-MM-dd HH:mm:ss"));

@@ -1,8 +1,8 @@
 /*
  * Reports laid out, written and printed: a sales register that runs over two pages, a bill's PDF,
  * the Helvetica widths, wrapping in a narrow cell, an Excel export read back with MiniExcel, and
- * a saved bill printed to the cups-pdf queue. The company is made once through the services on
- * temp folders; PDF text is read back with pdftotext.
+ * a saved bill printed to the cups-pdf queue. The company is made once through TestEnv on temp
+ * folders; PDF text is read back with pdftotext.
  */
 using System;
 using System.Collections.Generic;
@@ -25,23 +25,14 @@ namespace Branolio.Tests
 
         /// <summary>
         /// One company with a customer, a product with opening stock and 45 sales bills, made once
-        /// on temp folders.
+        /// through TestEnv.
         /// </summary>
         static void Company()
         {
             lock (Gate)
             {
                 if (_bill > 0 && App.Db != null) return;
-                string tmp = Path.Combine(Path.GetTempPath(), "branolio-tests-" + Guid.NewGuid().ToString("N"));
-                if (!Path.GetFullPath(AppConfig.ConfigDir).StartsWith(Path.GetFullPath(Path.GetTempPath())))
-                    Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(tmp, "config"));
-                if (!(Environment.GetEnvironmentVariable("ProgramData") ?? "").StartsWith(Path.GetTempPath()))
-                    Environment.SetEnvironmentVariable("ProgramData", Path.Combine(tmp, "programdata"));
-                Assert.StartsWith(Path.GetFullPath(Path.GetTempPath()), Path.GetFullPath(AppConfig.ConfigDir));
-                AppConfig.DataFolder = Path.Combine(tmp, "data");
-                Directory.CreateDirectory(AppConfig.DataFolder);
-                License.Load();
-                App.Open(CompanyService.Create("Reports Test " + Guid.NewGuid().ToString("N").Substring(0, 6), "Kathmandu-10", "123456789", 2082));
+                TestEnv.NewCompany("Reports Test " + Guid.NewGuid().ToString("N").Substring(0, 6));
                 _fy = FiscalYearService.Default();
                 _party = PartyService.Save(0, "Ram Traders & Sons", "Lalitpur", "600000001", "9800000000", "", "Customer", 0, "Dr");
                 _product = ProductService.Save(0, "P1", "Basmati Rice", "", "kg", 80, 100, 13, 1000, 0);
@@ -62,7 +53,7 @@ namespace Branolio.Tests
             return text;
         }
 
-        static string TempFile(string ext) { return Path.Combine(Path.GetTempPath(), "branolio-report-" + Guid.NewGuid().ToString("N") + ext); }
+        static string TempFile(string ext) { return Path.Combine(TestEnv.Root, "report-" + Guid.NewGuid().ToString("N") + ext); }
 
         static ReportData SalesRegister()
         {

@@ -1,33 +1,23 @@
 /*
  * The design choice kept per user, the icon fallback text, and the order of section cards.
- * AppConfig writes under the application-data folder, so the tests point it at a temp folder
- * first (XDG_CONFIG_HOME under Mono) and refuse to run against any other folder. Drawing text and
+ * AppConfig writes under the application-data folder, so the tests call TestEnv.Init first, which
+ * points it at a temp folder and refuses to run against any other folder. Drawing text and
  * creating controls needs a display under Mono (xvfb-run).
  */
 using System;
 using System.Drawing;
-using System.IO;
 using System.Windows.Forms;
 using Xunit;
-using Zenretra.Core;
 using Zenretra.UI;
 
 namespace Branolio.Tests
 {
     public class UiDrawTests
     {
-        static void TempConfig()
-        {
-            string tmp = Path.GetFullPath(Path.GetTempPath());
-            if (!Path.GetFullPath(AppConfig.ConfigDir).StartsWith(tmp, StringComparison.OrdinalIgnoreCase))
-                Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(tmp, "branolio-tests-" + Guid.NewGuid().ToString("N")));
-            Assert.StartsWith(tmp, Path.GetFullPath(AppConfig.ConfigDir), StringComparison.OrdinalIgnoreCase);
-        }
-
         [Fact]
         public void SaveFor_keeps_each_users_design()
         {
-            TempConfig();
+            TestEnv.Init();
             string a = "Ram" + Guid.NewGuid().ToString("N").Substring(0, 6), b = "Sita" + Guid.NewGuid().ToString("N").Substring(0, 6);
             try
             {
