@@ -6,10 +6,10 @@ Public Class Form2
 #Region "フォームロード"
     Private Sub Form2_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Load runs again on every ShowDialog, so the score and the list are rebuilt each time.
-        Dim i As Integer
+        Dim i, Seikaisuu As Integer
         Dim Item As ListViewItem
 
-        Saiten()
+        Seikaisuu = Saiten()
 
         ListView1.Items.Clear()
         For i = 1 To Cnt
@@ -30,7 +30,7 @@ Public Class Form2
         Next i
 
         Label1.Text = Goukei & " 点"
-        Label2.Text = Cnt & " 問中 " & Seikaisuu() & " 問正解"
+        Label2.Text = Cnt & " 問中 " & Seikaisuu & " 問正解"
         Button1.Enabled = (Cnt > 0)
         Button2.Enabled = (Cnt > 0)
     End Sub
@@ -40,12 +40,11 @@ Public Class Form2
     ''' <summary>
     ''' Goukei is the share of ○ in percent, 0 to 100, and 100 only when every row is right.
     ''' Tokuten(i) is the rise of that share at row i, so the rows add up to Goukei; for example,
-    ''' 3 rows with ○ × ○ give 33, 0, 33 and Goukei 66. A × row gets 0.
+    ''' 3 rows with ○ × ○ give 33, 0, 33 and Goukei 66. A × row gets 0. Returns the number of ○.
     ''' </summary>
-    Private Sub Saiten()
+    Private Function Saiten() As Integer
         Dim i, k, Mae As Integer
 
-        Goukei = 0
         k = 0
         Mae = 0
         For i = 1 To Cnt
@@ -53,16 +52,8 @@ Public Class Form2
             Tokuten(i) = (k * 100) \ Cnt - Mae
             Mae = Mae + Tokuten(i)
         Next i
-        If Cnt > 0 Then Goukei = (k * 100) \ Cnt
-    End Sub
-
-    Private Function Seikaisuu() As Integer
-        Dim i As Integer
-
-        Seikaisuu = 0
-        For i = 1 To Cnt
-            If Hantei(i) = "○" Then Seikaisuu = Seikaisuu + 1
-        Next i
+        Goukei = Mae
+        Saiten = k
     End Function
 #End Region
 
@@ -105,7 +96,6 @@ Public Class Form2
         ' With no rows the page count would be 0 and the preview would never end.
         If Cnt > 0 Then
             Print.Show()
-            RemoveHandler Print.PrintPreviewDialog1.Load, AddressOf InsatsuBotan
             AddHandler Print.PrintPreviewDialog1.Load, AddressOf InsatsuBotan
         End If
     End Sub

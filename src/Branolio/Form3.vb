@@ -5,21 +5,14 @@ Public Class Form3
 
 #Region "フォームロード"
     Private Sub Form3_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        NumericUpDown1.Value = Keta(Tasu)
-        NumericUpDown2.Value = Keta(Hikareru)
-        NumericUpDown3.Value = Keta(Hiku)
-        NumericUpDown4.Value = Keta(Kakerareru)
-        NumericUpDown5.Value = Keta(Kakeru)
-        NumericUpDown6.Value = Keta(Warareru)
-        NumericUpDown7.Value = Keta(Waru)
+        NumericUpDown1.Value = Tasu
+        NumericUpDown2.Value = Hikareru
+        NumericUpDown3.Value = Hiku
+        NumericUpDown4.Value = Kakerareru
+        NumericUpDown5.Value = Kakeru
+        NumericUpDown6.Value = Warareru
+        NumericUpDown7.Value = Waru
     End Sub
-
-    ' A hand-edited Branolio.ini may hold a value outside 1 to 4, which NumericUpDown rejects.
-    Private Function Keta(ByVal x As Integer) As Integer
-        If x < 1 Then x = 1
-        If x > 4 Then x = 4
-        Keta = x
-    End Function
 #End Region
 
 #Region "OK"

@@ -105,7 +105,6 @@ namespace Zenretra.Core
                 int rc = Native.sqlite3_step(st);
                 if (rc == Native.DONE) return null;
                 if (rc != Native.ROW) throw Error();
-                if (Native.sqlite3_column_count(st) == 0) return null;
                 int seen = 0;
                 return Read(st, 0, ref seen);
             }

@@ -300,7 +300,6 @@ namespace Zenretra.Core
             _rec.Keys.Add(k);
             _rec.Revoked = null;
             if (!_rec.TrialStart.HasValue) { _rec.TrialStart = DateTime.Today; _rec.TrialId = Guid.NewGuid().ToString("N"); }
-            if (!_rec.LastSeen.HasValue) _rec.LastSeen = DateTime.Now;
             Save();
             _bad = false;
         }

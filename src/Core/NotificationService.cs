@@ -26,6 +26,11 @@ namespace Zenretra.Core
         /// A cheque dated this close ahead shows as information.
         /// </summary>
         const int ChequeLeadDays = 3;
+        /// <summary>
+        /// Reminders with their party's name; the caller adds the condition and order.
+        /// </summary>
+        const string ReminderSql = "SELECT r.id, r.rem_date, r.kind, r.amount, r.note, r.done, p.name AS party FROM reminders r " +
+            "LEFT JOIN parties p ON p.id=r.party_id WHERE ";
 
         /// <summary>
         /// Items dated from..to, both included: reminders (done ones too), cheque dates, the last
@@ -35,9 +40,7 @@ namespace Zenretra.Core
         {
             from = from.Date; to = to.Date;
             List<CalItem> list = new List<CalItem>();
-            foreach (DataRow r in App.Db.Query(
-                "SELECT r.id, r.rem_date, r.kind, r.amount, r.note, r.done, p.name AS party FROM reminders r " +
-                "LEFT JOIN parties p ON p.id=r.party_id WHERE r.rem_date BETWEEN ? AND ? ORDER BY r.rem_date, r.id",
+            foreach (DataRow r in App.Db.Query(ReminderSql + "r.rem_date BETWEEN ? AND ? ORDER BY r.rem_date, r.id",
                 App.D(from), App.D(to)).Rows)
             {
                 list.Add(new CalItem
@@ -76,7 +79,7 @@ namespace Zenretra.Core
                     list.Add(new CalItem
                     {
                         Date = exp, Kind = "Expiry", RefId = (long)e["pid"], Amount = 0,
-                        Text = "Expiry: " + e["Product"] + (Convert.ToString(e["Batch"]) == string.Empty ? string.Empty : " (" + e["Batch"] + ")")
+                        Text = "Expiry: " + ExpiryName(e)
                     });
                 }
             }
@@ -122,7 +125,7 @@ namespace Zenretra.Core
                 foreach (DataRow e in ProductService.ExpiryList().Rows)
                 {
                     DateTime exp = ((DateTime)e["Expiry"]).Date;
-                    string name = Convert.ToString(e["Product"]) + (Convert.ToString(e["Batch"]) == string.Empty ? string.Empty : " (" + e["Batch"] + ")");
+                    string name = ExpiryName(e);
                     if (exp < today) { expired.Add(name); if (exp < firstExpired) firstExpired = exp; }
                     else if (exp <= alert) { soon.Add(name); if (exp < firstSoon) firstSoon = exp; }
                 }
@@ -167,9 +170,7 @@ namespace Zenretra.Core
             // ---- reminders, only while the calendar (where they are marked done) is in use
             if (App.UseCalendar)
             {
-                foreach (DataRow r in App.Db.Query(
-                    "SELECT r.id, r.rem_date, r.kind, r.amount, r.note, r.done, p.name AS party FROM reminders r " +
-                    "LEFT JOIN parties p ON p.id=r.party_id WHERE r.done=0 AND r.rem_date<=? ORDER BY r.rem_date, r.id",
+                foreach (DataRow r in App.Db.Query(ReminderSql + "r.done=0 AND r.rem_date<=? ORDER BY r.rem_date, r.id",
                     App.D(today.AddDays(ReminderService.LeadDays))).Rows)
                 {
                     DateTime d = App.ParseDate(r["rem_date"]);
@@ -198,6 +199,15 @@ namespace Zenretra.Core
         {
             string no = Convert.ToString(c["cheque_no"]);
             return "Cheque " + (no == string.Empty ? string.Empty : no + " ") + ((string)c["direction"] == "R" ? "from " : "to ") + c["party"];
+        }
+
+        /// <summary>
+        /// Product name, with the batch in brackets when it has one.
+        /// </summary>
+        static string ExpiryName(DataRow e)
+        {
+            string batch = Convert.ToString(e["Batch"]);
+            return Convert.ToString(e["Product"]) + (batch == string.Empty ? string.Empty : " (" + batch + ")");
         }
 
         static string N(double v) { return v.ToString("#,##0.00", System.Globalization.CultureInfo.InvariantCulture); }

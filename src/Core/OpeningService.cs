@@ -47,7 +47,7 @@ namespace Zenretra.Core
         {
             License.EnsureWritable();
             Perm.Require("masters", "enter opening balances");
-            if (IsFinal) throw new BizException("Opening balances are finalized. The main user can Unlock them.");
+            EnsureNotFinal();
             foreach (double[] v in stock.Values)
                 if (v[0] < 0 || v[1] < 0) throw new BizException("Opening quantity and rate cannot be negative.");
             long stockOb = Accounting.LedgerByKey(App.Db, "STOCK_OB");

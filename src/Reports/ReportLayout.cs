@@ -75,16 +75,6 @@ namespace Zenretra.Reports
             return sum * size / 1000f;
         }
 
-        /// <summary>
-        /// Page size as PdfWriter sets it: A4 portrait, A4 landscape, or the top half of A4.
-        /// </summary>
-        internal static void PageSize(ReportData r, out float w, out float h)
-        {
-            w = r.Landscape ? 841.89f : 595.28f;
-            h = r.Landscape ? 595.28f : 841.89f;
-            if (r.HalfPage) { w = 595.28f; h = 420.94f; }
-        }
-
         public static List<LayoutPage> Build(ReportData r)
         {
             var b = new Builder(r);
@@ -110,9 +100,9 @@ namespace Zenretra.Reports
             public Builder(ReportData r)
             {
                 R = r;
-                float w, h;
-                PageSize(r, out w, out h);
-                PW = w; PH = h;
+                // Page size as PdfWriter sets it: A4 portrait, A4 landscape, or the top half of A4.
+                PW = r.HalfPage || !r.Landscape ? 595.28f : 841.89f;
+                PH = r.HalfPage ? 420.94f : r.Landscape ? 595.28f : 841.89f;
                 M = r.HalfPage ? 24f : 36f;
                 Left = M; Right = PW - M; Top = M; Bottom = PH - M - 6f;
                 F = r.FontSize > 0 ? r.FontSize : 10f;
@@ -137,7 +127,7 @@ namespace Zenretra.Reports
                 _page.Ops.Add(new DrawOp { Type = OpType.Fill, X = x, Y = y, W = w, H = h, Gray = gray });
             }
 
-            private static bool Blank(string s) { return string.IsNullOrEmpty(s) || s.Trim().Length == 0; }
+            private static bool Blank(string s) { return string.IsNullOrWhiteSpace(s); }
 
             private static float Lh(float size) { return size * 1.25f; }
 
@@ -325,9 +315,8 @@ namespace Zenretra.Reports
                 int most = 1;
                 for (int i = 0; i < n; i++)
                 {
-                    if (v[i] == null || v[i] is DBNull) continue;
                     bool num = v[i] is double || v[i] is long || v[i] is int || v[i] is decimal;
-                    string s = ReportData.Fmt(v[i], num ? R.Columns[i].Kind : ColKind.Text);
+                    string s = ReportData.Fmt(v[i], R.Columns[i].Kind);
                     if (s.Length == 0) continue;
                     float w = _cw[i];
                     if (spill && !R.Columns[i].RightAligned)
@@ -385,7 +374,7 @@ namespace Zenretra.Reports
                     bool last = i == R.Summary.Count - 1;
                     Need(Lh(F));
                     if (last) Line(x, Y, Right, Y, 0.5f);
-                    string amt = R.Summary[i].Value.ToString("#,##0.00", CultureInfo.InvariantCulture);
+                    string amt = ReportData.Fmt(R.Summary[i].Value, ColKind.Number);
                     float aw = Width(amt, F, last) + 8f;
                     float b = Y + F * 0.93f + (last ? 1f : 0f);
                     Text(Fit(R.Summary[i].Key ?? string.Empty, w - aw - Pad, F, last), x + Pad, b, w - aw - Pad, F, last, 0);
@@ -534,7 +523,7 @@ namespace Zenretra.Reports
                     if (i > 0 && (L.Figures[i - 1].Key ?? string.Empty).StartsWith("Total")) Y += Lh(F) / 2f;
                     Need(Lh(F) + 2f);
                     if (total) Line(x, Y, x + w, Y, 0.5f);
-                    string amt = "Rs " + L.Figures[i].Value.ToString("#,##0.00", CultureInfo.InvariantCulture);
+                    string amt = "Rs " + ReportData.Fmt(L.Figures[i].Value, ColKind.Number);
                     float aw = Width(amt, F, total) + 10f;
                     b = Y + F * 0.93f + (total ? 1f : 0f);
                     Text(Fit(label, w - aw, F, total), x, b, w - aw, F, total, 0);

@@ -16,6 +16,8 @@ namespace Zenretra.Reports
 {
     public static class ReportPrinter
     {
+        private static readonly bool Mono = Type.GetType("Mono.Runtime") != null;
+
         public static void Preview(ReportData r)
         {
             using (PrintDocument doc = Document(r))
@@ -25,7 +27,7 @@ namespace Zenretra.Reports
                 // so a landscape report is previewed on a paper of swapped size; the print
                 // button goes back to the printer's settings.
                 PageSettings forPrint = (PageSettings)doc.DefaultPageSettings.Clone();
-                if (forPrint.Landscape && Type.GetType("Mono.Runtime") != null)
+                if (forPrint.Landscape && Mono)
                 {
                     PaperSize p = forPrint.PaperSize;
                     doc.DefaultPageSettings.Landscape = false;
@@ -101,12 +103,11 @@ namespace Zenretra.Reports
             // Shapes follow the default unit, 1/100 inch (a point is 1/72 inch). Mono draws text
             // in device units: the preview bitmap's pixels are 1/100 inch too, the printer's are
             // points.
-            bool mono = Type.GetType("Mono.Runtime") != null;
             float k = 100f / 72f;
-            float kt = mono && !preview ? 1f : k;
+            float kt = Mono && !preview ? 1f : k;
             float ox = 0, oy = 0;
             // Windows puts the origin at the printable area; Mono at the paper's corner.
-            if (!mono && !preview) { ox = ps.HardMarginX; oy = ps.HardMarginY; }
+            if (!Mono && !preview) { ox = ps.HardMarginX; oy = ps.HardMarginY; }
             var fonts = new Dictionary<string, Font>();
             try
             {
@@ -115,16 +116,15 @@ namespace Zenretra.Reports
                     switch (d.Type)
                     {
                         case OpType.Fill:
-                            int c = (int)Math.Round(Math.Max(0f, Math.Min(1f, d.Gray)) * 255);
+                            int c = (int)Math.Round(d.Gray * 255);
                             using (var b = new SolidBrush(Color.FromArgb(c, c, c)))
                                 g.FillRectangle(b, d.X * k - ox, d.Y * k - oy, d.W * k, d.H * k);
                             break;
                         case OpType.Line:
-                            using (var p = new Pen(Color.Black, Math.Max(0.1f, d.Size) * k))
+                            using (var p = new Pen(Color.Black, d.Size * k))
                                 g.DrawLine(p, d.X * k - ox, d.Y * k - oy, d.W * k - ox, d.H * k - oy);
                             break;
                         case OpType.Text:
-                            if (string.IsNullOrEmpty(d.Text)) break;
                             string key = d.Size + (d.Bold ? "b" : "r");
                             Font f;
                             if (!fonts.TryGetValue(key, out f))
@@ -133,7 +133,7 @@ namespace Zenretra.Reports
                             // Y is the baseline; GDI+ wants the top of the line. libgdiplus puts
                             // the baseline 0.728 em below the top (measured with Nimbus Sans), not
                             // at the cell ascent it reports.
-                            float asc = mono ? 0.728f : ff.GetCellAscent(f.Style) / (float)ff.GetEmHeight(f.Style);
+                            float asc = Mono ? 0.728f : ff.GetCellAscent(f.Style) / (float)ff.GetEmHeight(f.Style);
                             float top = d.Y - d.Size * asc;
                             float tx = d.X * kt - ox, ty = top * kt - oy;
                             using (var sf = new StringFormat(StringFormat.GenericTypographic))

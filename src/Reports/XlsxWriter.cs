@@ -28,7 +28,7 @@ namespace Zenretra.Reports
                 for (int i = 0; i < n; i++) row[keys[i]] = i < cells.Length ? cells[i] : null;
                 rows.Add(row);
             };
-            Action<string> line = delegate(string s) { if (!string.IsNullOrEmpty(s) && s.Trim().Length > 0) add(new object[] { s }); };
+            Action<string> line = delegate(string s) { if (!string.IsNullOrWhiteSpace(s)) add(new object[] { s }); };
 
             line(data.Company);
             line(data.Address);

@@ -16,7 +16,6 @@ namespace Zenretra.UI
     {
         const string FontName = "Segoe MDL2 Assets";
         static HashSet<string> _families;
-        static readonly Dictionary<string, Image> _imgs = new Dictionary<string, Image>();
 
         // Family names installed on this machine, read once.
         public static bool HasFont(string family)
@@ -32,7 +31,7 @@ namespace Zenretra.UI
                 catch { }
                 _families = set;
             }
-            return !string.IsNullOrEmpty(family) && _families.Contains(family);
+            return _families.Contains(family);
         }
 
         public static bool Available { get { return HasFont(FontName); } }
@@ -40,22 +39,15 @@ namespace Zenretra.UI
         public static Font Font(float size) { return new Font(FontName, size); }
 
         /// <summary>
-        /// The glyph drawn in colour c on a transparent size x size bitmap, kept for reuse; null
-        /// when the icon font is missing.
+        /// The glyph drawn in colour c on a transparent size x size bitmap; null when the icon font
+        /// is missing.
         /// </summary>
         public static Image Img(string glyph, Color c, int size)
         {
-            if (!Available || string.IsNullOrEmpty(glyph) || size <= 0) return null;
-            string key = glyph + "|" + c.ToArgb() + "|" + size;
-            lock (_imgs)
-            {
-                Image img;
-                if (_imgs.TryGetValue(key, out img)) return img;
-                Bitmap b = new Bitmap(Ui.S(size * 2), Ui.S(size * 2));
-                using (Graphics g = Graphics.FromImage(b)) Draw(g, glyph, null, new Rectangle(0, 0, b.Width, b.Height), c, size);
-                _imgs[key] = b;
-                return b;
-            }
+            if (!Available) return null;
+            Bitmap b = new Bitmap(Ui.S(size * 2), Ui.S(size * 2));
+            using (Graphics g = Graphics.FromImage(b)) Draw(g, glyph, null, new Rectangle(0, 0, b.Width, b.Height), c, size);
+            return b;
         }
 
         /// <summary>

@@ -4,7 +4,6 @@
  * The rules themselves (permissions, fiscal year, returns, cheques, stock) stay in
  * InvoiceService.Save and InvoiceService.Cancel; this class only asks and reports.
  */
-using System;
 using System.Windows.Forms;
 using Zenretra.Core;
 
@@ -32,7 +31,7 @@ namespace Zenretra.UI
         public static bool AskEditReason(Invoice inv)
         {
             if (inv.Id == 0) return true;
-            long printed = Convert.ToInt64(App.Db.Scalar("SELECT print_count FROM invoices WHERE id=?", inv.Id) ?? 0L);
+            long printed = App.Db.ScalarLong("SELECT print_count FROM invoices WHERE id=?", inv.Id);
             if (printed == 0) return true;
             string reason = Ui.AskText("Reason for change",
                 "This " + Name(inv) + " has already been printed" + (printed > 1 ? " " + printed + " times" : string.Empty)

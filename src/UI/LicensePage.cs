@@ -57,7 +57,7 @@ namespace Zenretra.UI
             _status.Text = ro ? "Read-only mode" : License.State == LicenseState.Trial ? "Free trial" : warn ? "Licence expiring" : "Licensed";
             _status.ForeColor = ro ? Ui.Danger : warn ? Ui.WarnColor : Ui.Success;
             string st = License.StateText();
-            _state.Text = st.Length > 0 ? char.ToUpper(st[0]) + st.Substring(1) : st;
+            _state.Text = char.ToUpper(st[0]) + st.Substring(1);
             if (License.IsTrial)
                 _expiry.Text = "Trial days left: " + License.TrialDaysLeft;
             else if (License.Expires.HasValue)

@@ -56,8 +56,6 @@ namespace Zenretra.UI
                 else
                     step = RunMain();
             }
-            App.Session = null;
-            App.Close();
         }
 
         /// <summary>Opens, checks and upgrades the picked company. Null when it is ready, else the

@@ -109,7 +109,7 @@ namespace Zenretra.UI
         /// </summary>
         public static void StyleGrid(DataGridView g, bool entry)
         {
-            if (!Classic || g == null) return;
+            if (!Classic) return;
             g.CellBorderStyle = DataGridViewCellBorderStyle.Single;
             g.GridColor = Color.FromArgb(176, 196, 224);
             g.EnableHeadersVisualStyles = false;

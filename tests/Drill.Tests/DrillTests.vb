@@ -1,9 +1,5 @@
 Option Explicit On
 
-Imports System.IO
-Imports System.Reflection
-Imports Xunit
-
 ' Each test drives the drill's own forms under Xvfb and reads the Module's globals. All tests sit
 ' in one class so that xunit runs them one after another (the globals are shared).
 Public Class DrillTests
