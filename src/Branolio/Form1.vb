@@ -93,7 +93,7 @@ Public Class Form1
         End If
 
         '100以上は「かな」を表示できません
-        If (Tasu > 3) Or (Hikareru > 3) Or (Warareru > 3) Then
+        If (Tasu > 3) Or (Hikareru > 3) Or (Hiku > 3) Or (Kakerareru > 3) Or (Kakeru > 3) Or (Warareru > 3) Or (Waru > 3) Then
             CheckBox1.Enabled = False
         Else
             CheckBox1.Enabled = True

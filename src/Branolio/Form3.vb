@@ -41,7 +41,7 @@ Public Class Form3
         FileClose(f)
 
         '100以上は「かな」を表示できません（Form1_Load と同じ決まり）
-        If (Tasu > 3) Or (Hikareru > 3) Or (Warareru > 3) Then
+        If (Tasu > 3) Or (Hikareru > 3) Or (Hiku > 3) Or (Kakerareru > 3) Or (Kakeru > 3) Or (Warareru > 3) Or (Waru > 3) Then
             Form1.CheckBox1.Checked = False
             Form1.CheckBox1.Enabled = False
         Else

@@ -187,6 +187,23 @@ Public Class DrillTests
         Assert.Equal({4, 2, 2, 2, 1, 3, 2}, {Tasu, Hikareru, Hiku, Kakerareru, Kakeru, Warareru, Waru})
         Assert.False(f.CheckBox1.Enabled)
         f.Close()
+        ' かけられる数 or わる数 at 4 gives 4-digit numbers too, so it unticks and greys out the box,
+        ' after OK and after a restart; every count at 3 or less enables it again.
+        Dim Hon As Form1 = Global.My.MyProject.Forms.Form1
+        For Each Kazu As Integer() In {New Integer() {4, 2}, New Integer() {2, 4}, New Integer() {2, 2}}
+            Hon.CheckBox1.Enabled = True : Hon.CheckBox1.Checked = True
+            f3 = New Form3()
+            f3.Show()
+            f3.NumericUpDown1.Value = 3
+            f3.NumericUpDown4.Value = Kazu(0)
+            f3.NumericUpDown7.Value = Kazu(1)
+            f3.Button1.PerformClick()
+            Dim Kana As Boolean = Kazu.Max() <= 3
+            Assert.Equal({Kana, Kana}, {Hon.CheckBox1.Enabled, Hon.CheckBox1.Checked})
+            f = Kidou()
+            Assert.Equal(Kana, f.CheckBox1.Enabled)
+            f.Close()
+        Next
     End Sub
 
     <Fact>
