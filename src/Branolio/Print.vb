@@ -22,7 +22,7 @@ Public Class Print
             If tmp = prtname Then dp = i
             i = i + 1
         Next
-        ComboBox1.SelectedIndex = dp
+        If ComboBox1.Items.Count > 0 Then ComboBox1.SelectedIndex = dp
     End Sub
 
     Private Sub Button2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button2.Click
@@ -106,6 +106,7 @@ Public Class Print
         If Page = 1 Then
             Dim Font4 As New Font("ＭＳ ゴシック", 70, FontStyle.Bold Or FontStyle.Italic)
             g.DrawString(Str(Goukei), Font4, Brushes.Red, LLeft + 110, 10)
+            Font4.Dispose()
             ' A score of 100 has three digits, so 点 moves further right.
             If Goukei = 100 Then
                 j = LLeft + 170
@@ -114,14 +115,17 @@ Public Class Print
             End If
             Dim Font44B As New Font("ＭＳ ゴシック", 40, FontStyle.Bold Or FontStyle.Italic)
             g.DrawString("点", Font44B, Brushes.Red, j, 18)
+            Font44B.Dispose()
         End If
         Dim Font35B As New Font("ＭＳ ゴシック", 30, FontStyle.Bold)
         g.DrawString("算数・暗算テスト", Font35B, Brush44, LLeft + 30, 15)
+        Font35B.Dispose()
         tt = Trim(TextBox1.Text)
         ' The name is drawn only when the trimmed text has two or more characters.
         If Len(tt) > 1 Then
             Dim Font24B As New Font("ＭＳ ゴシック", 16, FontStyle.Bold)
             g.DrawString(tt, Font24B, Brush44, LLeft + 80, 30)
+            Font24B.Dispose()
         End If
         If Page <> PageSuu Then
             e.HasMorePages = True
@@ -133,6 +137,8 @@ Public Class Print
             Page = 1
             g.Dispose()
         End If
+        Pen44.Dispose()
+        Font44.Dispose()
 
     End Sub
 End Class

@@ -221,6 +221,25 @@ Public Class DrillTests
         p.Button1.PerformClick()
         Assert.Equal(2, Pages)
         p.Close()
+
+        ' On a machine with no printer (libcups reads CUPS_SERVER anew on each thread) the form
+        ' still loads, with an empty printer list.
+        Dim Err As Exception = Nothing
+        Environment.SetEnvironmentVariable("CUPS_SERVER", Path.Combine(Path.GetTempPath(), "no-cups.sock"))
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Dim q As New Print()
+                                              q.Show()
+                                              Assert.Equal(0, q.ComboBox1.Items.Count)
+                                              Assert.True(q.Visible)
+                                              q.Close()
+                                          Catch ex As Exception
+                                              Err = ex
+                                          End Try
+                                      End Sub)
+        t.Start() : t.Join()
+        Environment.SetEnvironmentVariable("CUPS_SERVER", Nothing)
+        Assert.Null(Err)
     End Sub
 
 End Class
