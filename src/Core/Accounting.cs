@@ -186,7 +186,7 @@ namespace Zenretra.Core
             string refNo = isRet ? Convert.ToString(db.Scalar("SELECT inv_no FROM invoices WHERE id=?", i["ref_invoice_id"])) : string.Empty;
             string narration = isRet
                 ? (type == "SR" ? "Sales return (credit note) " : "Purchase return (debit note) ") + i["inv_no"] + " against bill " + refNo + " - " + i["pname"] +
-                  " (" + ((string)Convert.ToString(i["payment_mode"]) == "Credit" ? "adjusted in party account" : "refund " + i["payment_mode"]) + ")"
+                  " (" + (Convert.ToString(i["payment_mode"]) == "Credit" ? "adjusted in party account" : "refund " + i["payment_mode"]) + ")"
                 : (type == "S" ? "Sales bill " : "Purchase bill ") + i["inv_no"] + " - " + i["pname"] + " (" + i["payment_mode"] + ")";
 
             if (vid == null)
@@ -212,13 +212,13 @@ namespace Zenretra.Core
             long partyLedger = PartyLedger(db, (long)i["party_id"]);
             long vatLedger = LedgerByKey(db, "VAT");
             string pay = (string)i["payment_mode"];
-            // A pledger of 0 means no settlement lines are added, so the bill stays open on the
+            // A paymentLedger of 0 means no settlement lines are added, so the bill stays open on the
             // party ledger. This happens for Credit, for Cheque on a return, and for any other
             // mode.
-            long pledger = 0;
-            if (pay == "Cash") pledger = LedgerByKey(db, "CASH");
-            else if (pay == "Bank") pledger = i["bank_ledger_id"] is DBNull ? LedgerByKey(db, "BANK") : (long)i["bank_ledger_id"];
-            else if (pay == "Cheque" && !isRet) pledger = LedgerByKey(db, type == "S" ? "CHQ_HAND" : "CHQ_ISSUED");
+            long paymentLedger = 0;
+            if (pay == "Cash") paymentLedger = LedgerByKey(db, "CASH");
+            else if (pay == "Bank") paymentLedger = i["bank_ledger_id"] is DBNull ? LedgerByKey(db, "BANK") : (long)i["bank_ledger_id"];
+            else if (pay == "Cheque" && !isRet) paymentLedger = LedgerByKey(db, type == "S" ? "CHQ_HAND" : "CHQ_ISSUED");
 
             // Amounts are rounded to two places, and a line whose debit and credit both round to
             // zero is skipped. Callers can therefore pass zero VAT or zero customs without writing
@@ -237,7 +237,7 @@ namespace Zenretra.Core
                 line(LedgerByKey(db, "SALES_RET"), taxable, 0, "Sales return against " + refNo);
                 line(vatLedger, vat, 0, "VAT on sales return");
                 line(partyLedger, 0, grand, "Credit note " + i["inv_no"]);
-                if (pledger > 0) { line(partyLedger, grand, 0, "Refund paid"); line(pledger, 0, grand, "Refund paid"); }
+                if (paymentLedger > 0) { line(partyLedger, grand, 0, "Refund paid"); line(paymentLedger, 0, grand, "Refund paid"); }
             }
             else if (type == "PR") // PURCHASE RETURN
             {
@@ -251,7 +251,7 @@ namespace Zenretra.Core
                     line(LedgerByKey(db, "PURCH_RET"), 0, taxable, "Purchase return against " + refNo);
                     line(vatLedger, 0, vat, "VAT on purchase return");
                 }
-                if (pledger > 0) { line(pledger, grand, 0, "Refund received"); line(partyLedger, 0, grand, "Refund received"); }
+                if (paymentLedger > 0) { line(paymentLedger, grand, 0, "Refund received"); line(partyLedger, 0, grand, "Refund received"); }
             }
             else if (type == "S") // SALES
             {
@@ -261,7 +261,7 @@ namespace Zenretra.Core
                 line(partyLedger, grand, 0, "Bill amount");
                 line(LedgerByKey(db, "SALES"), 0, taxable, "Sales");
                 line(vatLedger, 0, vat, "VAT 13%");
-                if (pledger > 0) { line(pledger, grand, 0, "Received against bill"); line(partyLedger, 0, grand, "Received against bill"); }
+                if (paymentLedger > 0) { line(paymentLedger, grand, 0, "Received against bill"); line(partyLedger, 0, grand, "Received against bill"); }
             }
             else // PURCHASE
             {
@@ -278,8 +278,8 @@ namespace Zenretra.Core
                     {
                         // The paying ledger for customs is customs_ledger_id when set and CASH
                         // otherwise. Duty 50 plus VAT 30 gives one credit of 80.
-                        long dPaid = i["customs_ledger_id"] is DBNull ? LedgerByKey(db, "CASH") : (long)i["customs_ledger_id"];
-                        line(dPaid, 0, cust + vat, "Customs duty + VAT");
+                        long payingLedger = i["customs_ledger_id"] is DBNull ? LedgerByKey(db, "CASH") : (long)i["customs_ledger_id"];
+                        line(payingLedger, 0, cust + vat, "Customs duty + VAT");
                     }
                     // Each extra import expense is a self-balancing pair: the expense ledger is
                     // debited and the paying ledger is credited.
@@ -291,20 +291,20 @@ namespace Zenretra.Core
                     }
                     // Payment against an import bill settles only the goods value, because customs
                     // and expenses were paid separately above.
-                    if (pledger > 0) { line(partyLedger, taxable, 0, "Paid against bill"); line(pledger, 0, taxable, "Paid against bill"); }
+                    if (paymentLedger > 0) { line(partyLedger, taxable, 0, "Paid against bill"); line(paymentLedger, 0, taxable, "Paid against bill"); }
                 }
                 else if (Convert.ToInt64(i["vat_in_cost"]) == 1)
                 {
                     line(LedgerByKey(db, "PURCHASE"), grand, 0, "Purchase (VAT bill, VAT not claimable - in cost)");
                     line(partyLedger, 0, grand, "Bill amount");
-                    if (pledger > 0) { line(partyLedger, grand, 0, "Paid against bill"); line(pledger, 0, grand, "Paid against bill"); }
+                    if (paymentLedger > 0) { line(partyLedger, grand, 0, "Paid against bill"); line(paymentLedger, 0, grand, "Paid against bill"); }
                 }
                 else
                 {
                     line(LedgerByKey(db, "PURCHASE"), taxable, 0, "Purchase");
                     line(vatLedger, vat, 0, "VAT 13%");
                     line(partyLedger, 0, grand, "Bill amount");
-                    if (pledger > 0) { line(partyLedger, grand, 0, "Paid against bill"); line(pledger, 0, grand, "Paid against bill"); }
+                    if (paymentLedger > 0) { line(partyLedger, grand, 0, "Paid against bill"); line(paymentLedger, 0, grand, "Paid against bill"); }
                 }
             }
         }
@@ -554,10 +554,10 @@ namespace Zenretra.Core
             FiscalYear next = NextYear(fy);
             if (next != null && next.Closed) throw new BizException("Fiscal year " + next.Name + " is already closed. Reopen it first.");
 
-            int m, d; int y2;
+            int m, d; int bsYear;
             // The start date is converted to a year and month used below to suggest the next
             // year's name when it has to be created.
-            NepaliDate.FromAD(fy.Start, out y2, out m, out d);
+            NepaliDate.FromAD(fy.Start, out bsYear, out m, out d);
             // Backup first, every time - cheap insurance before re-writing opening balances.
             string backup = BackupService.Create(DataPaths.BackupDir, "before_close_FY" + fy.Name.Replace("/", "-"));
             string msg = "";
@@ -566,9 +566,9 @@ namespace Zenretra.Core
                 if (next == null)
                 {
                     // If the month from FromAD is 4 or later, the next year is suggested from
-                    // y2+1, otherwise from y2. The start is then forced to the day after fy ends,
+                    // bsYear+1, otherwise from bsYear. The start is then forced to the day after fy ends,
                     // so the years stay contiguous.
-                    next = FiscalYearService.SuggestNepali(m >= 4 ? y2 + 1 : y2);
+                    next = FiscalYearService.SuggestNepali(m >= 4 ? bsYear + 1 : bsYear);
                     if (next.Start != fy.End.AddDays(1)) next.Start = fy.End.AddDays(1);
                     FiscalYearService.Save(next);
                     msg += "Fiscal year " + next.Name + " was created.\n";

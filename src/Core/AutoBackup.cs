@@ -215,12 +215,12 @@ namespace Zenretra.Core
                 // Read once so every company in this run uses the same password; "" means plain
                 // .zip output.
                 string pass = Password;
-                List<CompanyInfo> all0 = CompanyService.List();
-                r.Companies = all0.Count;
+                List<CompanyInfo> companies = CompanyService.List();
+                r.Companies = companies.Count;
                 // n counts every listed company, including skipped ones, so the progress text
                 // shows the position in the full list.
                 int n = 0;
-                foreach (CompanyInfo c in all0)
+                foreach (CompanyInfo c in companies)
                 {
                     n++;
                     if (c.Missing || c.Damaged) continue;
@@ -236,7 +236,7 @@ namespace Zenretra.Core
                         // write is no later than the newest backup's write time. With no backup
                         // yet, newest is null and the company is always backed up.
                         if (!all && newest.HasValue && changed <= newest.Value) { r.Skipped++; continue; }
-                        if (progress != null) progress("Backing up " + n + "/" + all0.Count + ": "
+                        if (progress != null) progress("Backing up " + n + "/" + companies.Count + ": "
                             + (c.Name == "" ? key : c.Name));
                         // Created only when a backup is actually written, so skipped companies get
                         // no empty folder.

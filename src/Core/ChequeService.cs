@@ -119,21 +119,21 @@ namespace Zenretra.Core
 
             // The cheque amount is the voucher's movement on the cheque ledger; an existing
             // cheque row is updated instead of adding a second one.
-            long paperLedger = sale ? HandLedger : IssuedLedger;
+            long chequeLedger = sale ? HandLedger : IssuedLedger;
             object voucherId = App.Db.Scalar("SELECT id FROM vouchers WHERE invoice_id=?", invoiceId);
             // With no voucher for the bill, the amount stays 0 and Upsert refuses it, so this must
             // run after the bill's voucher is posted. dr+cr adds both sides of every line on the
             // cheque ledger; for example, a sale voucher that debits Cheques in Hand 12,500 gives
             // 12,500.
-            double paper = voucherId == null ? 0
-                : App.Db.ScalarDouble("SELECT COALESCE(SUM(dr+cr),0) FROM voucher_lines WHERE voucher_id=? AND ledger_id=?", voucherId, paperLedger);
+            double chequeAmount = voucherId == null ? 0
+                : App.Db.ScalarDouble("SELECT COALESCE(SUM(dr+cr),0) FROM voucher_lines WHERE voucher_id=? AND ledger_id=?", voucherId, chequeLedger);
 
             // The party is the bill party's ledger, and the bill date is the entry date used for
             // the validity check. The amount is rounded by App.R2 before it is stored.
             long newId = Upsert(chequeId,
                 sale ? "R" : "I",
                 Accounting.PartyLedger(App.Db, (long)inv["party_id"]),
-                App.ParseDate(inv["inv_date"]), App.R2(paper), c);
+                App.ParseDate(inv["inv_date"]), App.R2(chequeAmount), c);
             // The link is written back every time, so a newly inserted cheque gets linked. For an
             // updated row the id does not change.
             App.Db.Exec("UPDATE invoices SET cheque_id=? WHERE id=?", newId, invoiceId);
@@ -192,7 +192,7 @@ namespace Zenretra.Core
         /// existing cheque row or inserts a new one, and returns the id the caller writes into the
         /// entry's cheque_id.
         /// </summary>
-        static long Upsert(object existing, string dir, long partyLedger, DateTime entryDate, double amount, ChequeDetail c)
+        static long Upsert(object existing, string direction, long partyLedger, DateTime entryDate, double amount, ChequeDetail c)
         {
             CheckDetail(c, entryDate);
             // Zero or negative amounts are refused. This covers an entry whose voucher has nothing
@@ -209,12 +209,12 @@ namespace Zenretra.Core
                 // entry never changes a cheque's settlement. A null bank name is stored as empty
                 // text.
                 App.Db.Exec(@"UPDATE cheques SET direction=?, party_ledger_id=?, bank_ledger_id=?, cheque_no=?, bank_name=?, cheque_date=?, amount=? WHERE id=?",
-                    dir, partyLedger, c.DepositBankId, c.No.Trim(), (c.BankName ?? string.Empty).Trim(),
+                    direction, partyLedger, c.DepositBankId, c.No.Trim(), (c.BankName ?? string.Empty).Trim(),
                     App.D(c.Date), amount, existing);
                 return Convert.ToInt64(existing);
             }
             return App.Db.Insert(@"INSERT INTO cheques(direction,party_ledger_id,bank_ledger_id,cheque_no,bank_name,cheque_date,amount) VALUES(?,?,?,?,?,?,?)",
-                dir, partyLedger, c.DepositBankId, c.No.Trim(), (c.BankName ?? string.Empty).Trim(), App.D(c.Date), amount);
+                direction, partyLedger, c.DepositBankId, c.No.Trim(), (c.BankName ?? string.Empty).Trim(), App.D(c.Date), amount);
         }
 
         /// <summary>

@@ -98,13 +98,13 @@ namespace Zenretra.Core
                         string[] p = raw.Split('|');
                         DateTime dt;
 
-                        string p0 = p[0].Trim();
-                        if (!Path.IsPathRooted(p0)) p0 = Path.GetFullPath(Path.Combine(Root, p0));
+                        string folder = p[0].Trim();
+                        if (!Path.IsPathRooted(folder)) folder = Path.GetFullPath(Path.Combine(Root, folder));
                         // Each line is folder|last-opened. A relative folder is resolved against
                         // Root, so entries that WriteList stored as relative come back as full
                         // paths. A missing or unparsable time gives null, and when a folder is
                         // repeated its last line wins.
-                        d[p0] = p.Length > 1 && DateTime.TryParse(p[1], CultureInfo.InvariantCulture, DateTimeStyles.None, out dt) ? (DateTime?)dt : null;
+                        d[folder] = p.Length > 1 && DateTime.TryParse(p[1], CultureInfo.InvariantCulture, DateTimeStyles.None, out dt) ? (DateTime?)dt : null;
                     }
                 }
             }

@@ -182,14 +182,14 @@ namespace Zenretra.Core
 
         public static void Check(List<ImportRow> rows, bool products)
         {
-            HashSet<string> seenA = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
-            HashSet<string> seenB = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            HashSet<string> seenKeys = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            HashSet<string> seenNames = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
             foreach (ImportRow r in rows)
             {
                 List<string> err = new List<string>();
                 List<string> dup = new List<string>();
-                if (products) CheckProduct(r, err, dup, seenA);
-                else CheckParty(r, err, dup, seenA, seenB);
+                if (products) CheckProduct(r, err, dup, seenKeys);
+                else CheckParty(r, err, dup, seenKeys, seenNames);
                 dup.AddRange(err);
                 r.Status = dup.Count == err.Count ? (err.Count == 0 ? "OK" : "Error") : "Duplicate";
                 r.Message = string.Join("; ", dup.ToArray());

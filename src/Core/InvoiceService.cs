@@ -389,7 +389,7 @@ namespace Zenretra.Core
         private static void ApplyTaxRules(Invoice inv)
         {
             // Whether the bill date falls in the VAT period is decided by App.IsVat.
-            bool vatAll = App.IsVat(inv.Date);
+            bool inVatPeriod = App.IsVat(inv.Date);
             // VatInCost is reset on every save. It is set again only for a VAT purchase dated
             // outside the VAT period.
             inv.VatInCost = false;
@@ -401,7 +401,7 @@ namespace Zenretra.Core
                 inv.BillType = "V";
                 inv.Margin = 0;
                 inv.SupplierTotal = null;
-                if (!vatAll)
+                if (!inVatPeriod)
                     foreach (InvoiceLine l in inv.Lines) l.VatRate = 0;
                 return;
             }
@@ -421,7 +421,7 @@ namespace Zenretra.Core
                 // amount are cleared.
                 foreach (InvoiceLine l in inv.Lines) { l.VatRate = 0; l.VatOverride = null; }
             }
-            else if (!vatAll) inv.VatInCost = true;                       // VAT is part of the cost
+            else if (!inVatPeriod) inv.VatInCost = true;                  // VAT is part of the cost
         }
 
         /// <summary>Selling price from a unit cost and a margin %, rounded up to a whole amount.</summary>
@@ -902,21 +902,21 @@ namespace Zenretra.Core
         {
             // Only OtherExp is shared out. Customs stays on each line.
             double pool = inv.OtherExp;                                  // customs is tracked separately, not pooled
-            double totalTax = 0;
+            double totalTaxable = 0;
             // The total taxable amount is the base for each line's share.
-            foreach (InvoiceLine l in inv.Lines) totalTax += l.Taxable;
+            foreach (InvoiceLine l in inv.Lines) totalTaxable += l.Taxable;
 
             double allocated = 0;
             for (int i = 0; i < inv.Lines.Count; i++)
             {
                 InvoiceLine l = inv.Lines[i];
                 // With no taxable amount or nothing to share, every line gets zero.
-                if (totalTax <= 0 || pool <= 0) { l.AllocExp = 0; continue; }
+                if (totalTaxable <= 0 || pool <= 0) { l.AllocExp = 0; continue; }
                 // Example: 100 shared over three equal lines gives 33.33, 33.33 and 34.34? No:
                 // 33.33, 33.33 and 33.34. The last line takes 100 minus what was already given, so
                 // the shares always add up to the pool.
                 if (i == inv.Lines.Count - 1) l.AllocExp = App.R2(pool - allocated);   // take remainder
-                else l.AllocExp = App.R2(pool * l.Taxable / totalTax);
+                else l.AllocExp = App.R2(pool * l.Taxable / totalTaxable);
                 allocated += l.AllocExp;
             }
         }

@@ -4,7 +4,7 @@
  * delegate, then seeds settings, the admin user, the chart of accounts, system ledgers and system
  * parties. After that delegate, WidenCheck rebuilds invoices and vouchers whose CHECK lists are
  * too narrow, and the schema_version setting decides whether a one-time backfill of party ledgers
- * and invoice postings runs. The helpers G and L find groups and ledgers by system_key, or by name
+ * and invoice postings runs. The helpers EnsureGroup and EnsureLedger find groups and ledgers by system_key, or by name
  * when there is no key, so a rerun adds nothing twice. Validate is a separate read-only test of a
  * database file.
  */
@@ -467,22 +467,22 @@ namespace Zenretra.Core
                 if (orphan != null)
                     db.Exec("UPDATE ledgers SET system_key='CUSTOMS' WHERE id=?", orphan);
                 else
-                    L(db, "CUSTOMS", "Custom Duty", "DIREXP");
+                    EnsureLedger(db, "CUSTOMS", "Custom Duty", "DIREXP");
             }
             if (db.ScalarLong("SELECT COUNT(*) FROM ledgers WHERE system_key='RETAINED'") == 0)
-                L(db, "RETAINED", "Retained Earnings (P&L A/c)", "RESERVES");
+                EnsureLedger(db, "RETAINED", "Retained Earnings (P&L A/c)", "RESERVES");
             if (db.ScalarLong("SELECT COUNT(*) FROM ledgers WHERE system_key='STOCK_OB'") == 0)
-                L(db, "STOCK_OB", "Opening Stock (carried forward)", "STOCK");
-            // These two have no system_key, so presence is tested by name, just as L would do. A
+                EnsureLedger(db, "STOCK_OB", "Opening Stock (carried forward)", "STOCK");
+            // These two have no system_key, so presence is tested by name, just as EnsureLedger would do. A
             // deleted one is therefore created again on the next start.
             if (db.ScalarLong("SELECT COUNT(*) FROM ledgers WHERE name='Clearing & Forwarding'") == 0)
-                L(db, null, "Clearing & Forwarding", "DIREXP");
+                EnsureLedger(db, null, "Clearing & Forwarding", "DIREXP");
             if (db.ScalarLong("SELECT COUNT(*) FROM ledgers WHERE name='Loading & Unloading (Labour)'") == 0)
-                L(db, null, "Loading & Unloading (Labour)", "DIREXP");
-            // No check is made here because L itself returns when a ledger with this system_key
+                EnsureLedger(db, null, "Loading & Unloading (Labour)", "DIREXP");
+            // No check is made here because EnsureLedger itself returns when a ledger with this system_key
             // already exists.
-            L(db, "CHQ_HAND", "Cheques in Hand (not yet cleared)", "CURASSET");
-            L(db, "CHQ_ISSUED", "Cheques Issued (not yet presented)", "CURLIAB");
+            EnsureLedger(db, "CHQ_HAND", "Cheques in Hand (not yet cleared)", "CURASSET");
+            EnsureLedger(db, "CHQ_ISSUED", "Cheques Issued (not yet presented)", "CURLIAB");
             // sales/purchase return ledgers; an existing unkeyed ledger of the same
             // name is adopted rather than duplicated
             SystemLedger(db, "SALES_RET", "Sales Return", "SALESG");
@@ -492,7 +492,7 @@ namespace Zenretra.Core
         /// <summary>
         /// Returns at once if the key is already taken. Otherwise an unkeyed ledger with the same
         /// name is adopted: it gets the key, is moved into groupKey's group and reactivated. Only
-        /// when no such ledger exists is a new one inserted through L. Because ledgers.name is
+        /// when no such ledger exists is a new one inserted through EnsureLedger. Because ledgers.name is
         /// UNIQUE COLLATE NOCASE, the name lookup is case-insensitive, and adopting avoids a
         /// constraint failure from a second insert.
         /// </summary>
@@ -508,7 +508,7 @@ namespace Zenretra.Core
                 db.Exec("UPDATE ledgers SET system_key=?, group_id=?, active=1 WHERE id=?",
                     key, gid, orphan);
             }
-            else L(db, key, name, groupKey);
+            else EnsureLedger(db, key, name, groupKey);
         }
 
         /// <summary>
@@ -517,7 +517,7 @@ namespace Zenretra.Core
         /// example, CAPITAL must come before RESERVES; if parentKey is not found, pid stays null
         /// and the group is created at the top level.
         /// </summary>
-        private static long G(Db db, string key, string name, string parentKey,
+        private static long EnsureGroup(Db db, string key, string name, string parentKey,
             string nature, string report, int sort)
         {
             object has = db.Scalar("SELECT id FROM account_groups WHERE system_key=?", key);
@@ -532,7 +532,7 @@ namespace Zenretra.Core
         /// Keyed ledgers are deduplicated by system_key, unkeyed ones by name. The group is
         /// resolved from groupKey on each call, and the key is stored as given, which may be null.
         /// </summary>
-        private static void L(Db db, string key, string name, string groupKey)
+        private static void EnsureLedger(Db db, string key, string name, string groupKey)
         {
             if (key != null && db.ScalarLong(
                 "SELECT COUNT(*) FROM ledgers WHERE system_key=?", key) > 0) return;
@@ -558,68 +558,68 @@ namespace Zenretra.Core
             // The sort values set the order of groups, and children are numbered just after their
             // parent: CAPITAL 10 → RESERVES 11, CURLIAB 30 → CREDITORS 31 to PROVISIONS 33,
             // CURASSET 50 → STOCK 51 to ADVANCES 55.
-            G(db, "CAPITAL", "Capital Account", null, "Capital", "BS", 10);
-            G(db, "RESERVES", "Reserves & Surplus", "CAPITAL", "Capital", "BS", 11);
-            G(db, "LOANS", "Loans (Liability)", null, "Liability", "BS", 20);
-            G(db, "CURLIAB", "Current Liabilities", null, "Liability", "BS", 30);
-            G(db, "CREDITORS", "Sundry Creditors", "CURLIAB", "Liability", "BS", 31);
-            G(db, "TAXES", "Duties & Taxes", "CURLIAB", "Liability", "BS", 32);
-            G(db, "PROVISIONS", "Provisions", "CURLIAB", "Liability", "BS", 33);
-            G(db, "FIXED", "Fixed Assets", null, "Asset", "BS", 40);
-            G(db, "INVEST", "Investments", null, "Asset", "BS", 45);
-            G(db, "CURASSET", "Current Assets", null, "Asset", "BS", 50);
-            G(db, "STOCK", "Stock-in-Hand", "CURASSET", "Asset", "BS", 51);
-            G(db, "DEBTORS", "Sundry Debtors", "CURASSET", "Asset", "BS", 52);
-            G(db, "CASHG", "Cash-in-Hand", "CURASSET", "Asset", "BS", 53);
-            G(db, "BANKG", "Bank Accounts", "CURASSET", "Asset", "BS", 54);
-            G(db, "ADVANCES", "Loans & Advances (Asset)", "CURASSET", "Asset", "BS", 55);
-            G(db, "SALESG", "Sales Accounts", null, "Income", "Trading", 60);
-            G(db, "DIRINC", "Direct Incomes", null, "Income", "Trading", 61);
-            G(db, "PURCHG", "Purchase Accounts", null, "Expense", "Trading", 70);
-            G(db, "DIREXP", "Direct Expenses", null, "Expense", "Trading", 71);
-            G(db, "INDINC", "Indirect Incomes", null, "Income", "PL", 80);
-            G(db, "INDEXP", "Indirect Expenses", null, "Expense", "PL", 90);
+            EnsureGroup(db, "CAPITAL", "Capital Account", null, "Capital", "BS", 10);
+            EnsureGroup(db, "RESERVES", "Reserves & Surplus", "CAPITAL", "Capital", "BS", 11);
+            EnsureGroup(db, "LOANS", "Loans (Liability)", null, "Liability", "BS", 20);
+            EnsureGroup(db, "CURLIAB", "Current Liabilities", null, "Liability", "BS", 30);
+            EnsureGroup(db, "CREDITORS", "Sundry Creditors", "CURLIAB", "Liability", "BS", 31);
+            EnsureGroup(db, "TAXES", "Duties & Taxes", "CURLIAB", "Liability", "BS", 32);
+            EnsureGroup(db, "PROVISIONS", "Provisions", "CURLIAB", "Liability", "BS", 33);
+            EnsureGroup(db, "FIXED", "Fixed Assets", null, "Asset", "BS", 40);
+            EnsureGroup(db, "INVEST", "Investments", null, "Asset", "BS", 45);
+            EnsureGroup(db, "CURASSET", "Current Assets", null, "Asset", "BS", 50);
+            EnsureGroup(db, "STOCK", "Stock-in-Hand", "CURASSET", "Asset", "BS", 51);
+            EnsureGroup(db, "DEBTORS", "Sundry Debtors", "CURASSET", "Asset", "BS", 52);
+            EnsureGroup(db, "CASHG", "Cash-in-Hand", "CURASSET", "Asset", "BS", 53);
+            EnsureGroup(db, "BANKG", "Bank Accounts", "CURASSET", "Asset", "BS", 54);
+            EnsureGroup(db, "ADVANCES", "Loans & Advances (Asset)", "CURASSET", "Asset", "BS", 55);
+            EnsureGroup(db, "SALESG", "Sales Accounts", null, "Income", "Trading", 60);
+            EnsureGroup(db, "DIRINC", "Direct Incomes", null, "Income", "Trading", 61);
+            EnsureGroup(db, "PURCHG", "Purchase Accounts", null, "Expense", "Trading", 70);
+            EnsureGroup(db, "DIREXP", "Direct Expenses", null, "Expense", "Trading", 71);
+            EnsureGroup(db, "INDINC", "Indirect Incomes", null, "Income", "PL", 80);
+            EnsureGroup(db, "INDEXP", "Indirect Expenses", null, "Expense", "PL", 90);
 
             // ---- default, editable leaf ledgers ----
-            L(db, "CAPITAL_AC", "Capital Account", "CAPITAL");
+            EnsureLedger(db, "CAPITAL_AC", "Capital Account", "CAPITAL");
             // Ledgers with a key here (CAPITAL_AC, DRAWINGS, VAT, CASH, BANK, SALES, PURCHASE) can
             // be found by system_key later; the rest are found only by name.
-            L(db, "DRAWINGS", "Drawings", "CAPITAL");
-            L(db, null, "Bank Loan", "LOANS");
-            L(db, "VAT", "VAT", "TAXES");
-            L(db, null, "TDS Payable", "TAXES");
-            L(db, null, "Audit Fee Payable", "PROVISIONS");
-            L(db, null, "Salary Payable", "PROVISIONS");
-            L(db, null, "Furniture & Fixtures", "FIXED");
-            L(db, null, "Office Equipment", "FIXED");
-            L(db, null, "Computer & Accessories", "FIXED");
-            L(db, null, "Vehicles", "FIXED");
-            L(db, "CASH", "Cash in Hand", "CASHG");
-            L(db, "BANK", "Bank Account", "BANKG");
-            L(db, null, "Advance to Staff", "ADVANCES");
-            L(db, null, "Advance Income Tax", "ADVANCES");
-            L(db, "SALES", "Sales Account", "SALESG");
-            L(db, null, "Sales Return", "SALESG");
-            L(db, "PURCHASE", "Purchase Account", "PURCHG");
-            L(db, null, "Purchase Return", "PURCHG");
-            L(db, null, "Carriage Inward / Freight", "DIREXP");
-            L(db, null, "Custom Duty & Clearing", "DIREXP");
-            L(db, null, "Discount Received", "INDINC");
-            L(db, null, "Other Income", "INDINC");
-            L(db, null, "Interest Income", "INDINC");
-            L(db, null, "Discount Allowed", "INDEXP");
-            L(db, null, "Salary & Wages", "INDEXP");
-            L(db, null, "Office Rent", "INDEXP");
-            L(db, null, "Electricity Expenses", "INDEXP");
-            L(db, null, "Telephone & Internet", "INDEXP");
-            L(db, null, "Printing & Stationery", "INDEXP");
-            L(db, null, "Transportation Expenses", "INDEXP");
-            L(db, null, "Repair & Maintenance", "INDEXP");
-            L(db, null, "Bank Charges", "INDEXP");
-            L(db, null, "Interest Expenses", "INDEXP");
-            L(db, null, "Audit Fee", "INDEXP");
-            L(db, null, "Depreciation", "INDEXP");
-            L(db, null, "Office Expenses", "INDEXP");
+            EnsureLedger(db, "DRAWINGS", "Drawings", "CAPITAL");
+            EnsureLedger(db, null, "Bank Loan", "LOANS");
+            EnsureLedger(db, "VAT", "VAT", "TAXES");
+            EnsureLedger(db, null, "TDS Payable", "TAXES");
+            EnsureLedger(db, null, "Audit Fee Payable", "PROVISIONS");
+            EnsureLedger(db, null, "Salary Payable", "PROVISIONS");
+            EnsureLedger(db, null, "Furniture & Fixtures", "FIXED");
+            EnsureLedger(db, null, "Office Equipment", "FIXED");
+            EnsureLedger(db, null, "Computer & Accessories", "FIXED");
+            EnsureLedger(db, null, "Vehicles", "FIXED");
+            EnsureLedger(db, "CASH", "Cash in Hand", "CASHG");
+            EnsureLedger(db, "BANK", "Bank Account", "BANKG");
+            EnsureLedger(db, null, "Advance to Staff", "ADVANCES");
+            EnsureLedger(db, null, "Advance Income Tax", "ADVANCES");
+            EnsureLedger(db, "SALES", "Sales Account", "SALESG");
+            EnsureLedger(db, null, "Sales Return", "SALESG");
+            EnsureLedger(db, "PURCHASE", "Purchase Account", "PURCHG");
+            EnsureLedger(db, null, "Purchase Return", "PURCHG");
+            EnsureLedger(db, null, "Carriage Inward / Freight", "DIREXP");
+            EnsureLedger(db, null, "Custom Duty & Clearing", "DIREXP");
+            EnsureLedger(db, null, "Discount Received", "INDINC");
+            EnsureLedger(db, null, "Other Income", "INDINC");
+            EnsureLedger(db, null, "Interest Income", "INDINC");
+            EnsureLedger(db, null, "Discount Allowed", "INDEXP");
+            EnsureLedger(db, null, "Salary & Wages", "INDEXP");
+            EnsureLedger(db, null, "Office Rent", "INDEXP");
+            EnsureLedger(db, null, "Electricity Expenses", "INDEXP");
+            EnsureLedger(db, null, "Telephone & Internet", "INDEXP");
+            EnsureLedger(db, null, "Printing & Stationery", "INDEXP");
+            EnsureLedger(db, null, "Transportation Expenses", "INDEXP");
+            EnsureLedger(db, null, "Repair & Maintenance", "INDEXP");
+            EnsureLedger(db, null, "Bank Charges", "INDEXP");
+            EnsureLedger(db, null, "Interest Expenses", "INDEXP");
+            EnsureLedger(db, null, "Audit Fee", "INDEXP");
+            EnsureLedger(db, null, "Depreciation", "INDEXP");
+            EnsureLedger(db, null, "Office Expenses", "INDEXP");
 
             // Written last, so the marker exists only after every group and ledger above has been
             // inserted.
