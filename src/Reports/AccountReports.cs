@@ -118,12 +118,12 @@ namespace Zenretra.Reports
                     (SELECT MIN(x.id) FROM voucher_lines x WHERE x.voucher_id=v.id AND x.ledger_id=vl.ledger_id) AS first_line, vl.id AS line_id
                 FROM voucher_lines vl JOIN vouchers v ON v.id=vl.voucher_id LEFT JOIN invoices i ON i.id=v.invoice_id
                 WHERE vl.ledger_id=? AND v.v_date BETWEEN ? AND ? ORDER BY v.v_date, v.id, vl.id", lid, from, to);
-            double td = 0, tcc = 0, tt = 0, tv = 0, tdisc = 0;
+            double td = 0, tc = 0, tt = 0, tv = 0, tdisc = 0;
             int bills = 0;
             foreach (DataRow dr in dt.Rows)
             {
                 double d = Convert.ToDouble(dr["dr"]), c = Convert.ToDouble(dr["cr"]);
-                opening += d - c; td += d; tcc += c;
+                opening += d - c; td += d; tc += c;
                 bool hasInv = !(dr["inv_no"] is DBNull);
                 // Only the first party line of an invoice voucher is the bill row. Any further
                 // lines for the same party in that voucher are treated as payments or refunds
@@ -178,7 +178,7 @@ namespace Zenretra.Reports
             // Everything that is not a normal bill counts as an other entry. For example, 3 bills,
             // 1 return and 2 payments give "3 bills, 3 other entries".
             r.Rows.Add(new ReportRow(RowKind.Total, "Total (" + bills + " bills, " + (dt.Rows.Count - bills) + " other entries)", null, null, null,
-                                     App.R2(tt), App.R2(tv), App.R2(td), App.R2(tcc), Accounting.DrCr(opening)));
+                                     App.R2(tt), App.R2(tv), App.R2(td), App.R2(tc), Accounting.DrCr(opening)));
             // The discount sentence is added only when some bill in the period had a discount.
             r.FooterNote = "Closing balance " + Accounting.DrCr(opening) + " = party ledger balance on " + NepaliDate.ToBS(to) + " BS." +
                            (tdisc > 0 ? " Discount given on bills: Rs " + tdisc.ToString("#,##0.00") + "." : "");
@@ -473,15 +473,15 @@ namespace Zenretra.Reports
             // ToDictionary needs ledger names to be unique; a duplicate name makes it throw.
             // Trading lines are then split by group key into purchases (PURCHG) and other direct
             // expenses, and into sales (SALESG) and other direct incomes.
-            var areTag = Accounting.Ledgers(true).ToDictionary(x => x.Name, x => x.GroupKey);
+            var groupKeyByName = Accounting.Ledgers(true).ToDictionary(x => x.Name, x => x.GroupKey);
             foreach (var kv in tExp)
             {
-                string gk; areTag.TryGetValue(kv.Key, out gk);
+                string gk; groupKeyByName.TryGetValue(kv.Key, out gk);
                 if (gk == "PURCHG") purch.Add(kv); else trExp.Add(kv);
             }
             var saleGross = new List<KeyValuePair<string, double>>(); var trInc = new List<KeyValuePair<string, double>>();
             foreach (var kv in tInc)
-            { string gk; areTag.TryGetValue(kv.Key, out gk); if (gk == "SALESG") saleGross.Add(kv); else trInc.Add(kv); }
+            { string gk; groupKeyByName.TryGetValue(kv.Key, out gk); if (gk == "SALESG") saleGross.Add(kv); else trInc.Add(kv); }
             res.Sales = saleGross.Sum(x => x.Value);
             res.Purchases = purch.Sum(x => x.Value);
             res.DirectExp = trExp.Sum(x => x.Value);
@@ -568,7 +568,7 @@ namespace Zenretra.Reports
             double stock = Accounting.StockValue(to);
 
             Dictionary<string, double> cap = new Dictionary<string, double>(), ast = new Dictionary<string, double>();
-            List<string> droppedCap = new List<string>(), droppedAst = new List<string>();
+            List<string> capOrder = new List<string>(), astOrder = new List<string>();
             // Put adds to the amount under a label and records the label in order when it first
             // appears, so rows print in first-seen GroupSort order with one row per group.
             Action<Dictionary<string, double>, List<string>, string, double> Put = (d, order, key, val) =>
@@ -583,13 +583,13 @@ namespace Zenretra.Reports
                 // A balance on the wrong side moves to the other side with a note. For example, an
                 // asset group with a net debit of -3,000 appears under capital and liabilities as
                 // "<group> (credit balance)" for 3,000.
-                if (signed >= 0) Put(capSide ? cap : ast, capSide ? droppedCap : droppedAst, label, signed);
-                else Put(capSide ? ast : cap, capSide ? droppedAst : droppedCap, label + (capSide ? " (debit balance)" : " (credit balance)"), -signed);
+                if (signed >= 0) Put(capSide ? cap : ast, capSide ? capOrder : astOrder, label, signed);
+                else Put(capSide ? ast : cap, capSide ? astOrder : capOrder, label + (capSide ? " (debit balance)" : " (credit balance)"), -signed);
             }
 
             r.Rows.Add(new ReportRow(RowKind.Heading, "CAPITAL AND LIABILITIES"));
             double capTotal = 0;
-            foreach (string k in droppedCap) { r.Rows.Add(new ReportRow(RowKind.Normal, "    " + k, App.R2(cap[k]), null)); capTotal += cap[k]; }
+            foreach (string k in capOrder) { r.Rows.Add(new ReportRow(RowKind.Normal, "    " + k, App.R2(cap[k]), null)); capTotal += cap[k]; }
             // Prior profit is shown only when it is non-zero. The current-period profit row is
             // always shown, even at zero.
             if (Math.Abs(priorPL) >= 0.005) { r.Rows.Add(new ReportRow(RowKind.Normal, ctx.HasBase ? "    Profit & Loss A/c - since last closing" : "    Profit & Loss A/c - previous years", priorPL, null)); capTotal += priorPL; }
@@ -602,7 +602,7 @@ namespace Zenretra.Reports
             // Closing stock always heads the asset list, since no stock ledger appears among the
             // balance-sheet lines.
             r.Rows.Add(new ReportRow(RowKind.Normal, "    Closing Stock (Stock-in-Hand)", stock, null)); astTotal += stock;
-            foreach (string k in droppedAst) { r.Rows.Add(new ReportRow(RowKind.Normal, "    " + k, App.R2(ast[k]), null)); astTotal += ast[k]; }
+            foreach (string k in astOrder) { r.Rows.Add(new ReportRow(RowKind.Normal, "    " + k, App.R2(ast[k]), null)); astTotal += ast[k]; }
             r.Rows.Add(new ReportRow(RowKind.Total, "Total Assets", null, App.R2(astTotal)));
 
             // A difference of a paisa or more shows a warning in place of the tally note.

@@ -32,7 +32,7 @@ namespace Zenretra.Reports
             bool sales = type == "S";
             // Adds the four extra amount columns when VAT is on now or a VAT start date is set.
             // Otherwise only the bill total is shown.
-            bool basic = App.VatNow || App.VatFrom.HasValue;
+            bool vatColumns = App.VatNow || App.VatFrom.HasValue;
             // ExcelTitle and the second heading passed through Xl on each column are the
             // local-language captions, kept apart from the English ones.
             var d = new ReportData { Title = sales ? "Sales Book (Bikri Khata)" : "Purchase Book (Kharid Khata)",
@@ -49,7 +49,7 @@ namespace Zenretra.Reports
             d.Columns.Add(new ReportColumn("Qty", 0.6f, ColKind.Qty).Xl("वस्तु वा सेवाको परिमाण"));
             d.Columns.Add(new ReportColumn("Unit", 0.5f, ColKind.Text).Xl("वस्तु वा सेवाको एकाइ"));
             d.Columns.Add(new ReportColumn(sales ? "Total Sales" : "Total Purchase", 1.1f, ColKind.Number).Xl(sales ? "जम्मा बिक्री / निकासी (रु)" : "जम्मा खरिद मूल्य (रु)"));
-            if (basic)
+            if (vatColumns)
             {
                 d.Columns.Add(new ReportColumn("Non-taxable", 1.0f, ColKind.Number).Xl(sales ? "स्थानीय कर छुटको बिक्री मूल्य (रु)" : "कर छुट हुने वस्तु वा सेवाको खरिद मूल्य (रु)"));
                 d.Columns.Add(new ReportColumn(sales ? "Export" : "Import", 0.8f, ColKind.Number).Xl(sales ? "निकासी गरेको वस्तु वा सेवाको मूल्य (रु)" : "पैठारी मूल्य (रु)"));
@@ -58,7 +58,7 @@ namespace Zenretra.Reports
             }
             // Must equal the number of amount columns added above (Total plus four VAT columns, or
             // Total alone). Both the amt array and the total rows are placed using this count.
-            int nAmt = basic ? 5 : 1;
+            int nAmt = vatColumns ? 5 : 1;
             int ncols = d.Columns.Count;
 
             // Looked up once for all invoices so each row can be filled without a query of its
@@ -91,12 +91,12 @@ namespace Zenretra.Reports
                 // are blanked.
                 bool cancelledRow = (string)r["Kind"] == "Cancelled";
                 if (cancelledRow) cancelled++;
-                double ded = Convert.ToDouble(r["Grand Total"]), exempt = Convert.ToDouble(r["Exempt"]), vTax = Convert.ToDouble(r["VatTaxable"]), vat = Convert.ToDouble(r["VAT"]);
+                double grandTotal = Convert.ToDouble(r["Grand Total"]), exempt = Convert.ToDouble(r["Exempt"]), vTax = Convert.ToDouble(r["VatTaxable"]), vat = Convert.ToDouble(r["VAT"]);
                 // Rows flagged Imp = 1 put the rounded sum of exempt and taxable value in the
                 // Export or Import column. All other rows put 0 there.
                 double exp = Convert.ToInt64(r["Imp"]) == 1 ? App.R2(exempt + vTax) : 0;   // imports are outside Nepal (Zero rated)
                 // Order must match the columns: Total, Non-taxable, Export/Import, Taxable, VAT.
-                double[] amt = basic ? new[] { ded, exempt, exp, vTax, vat } : new[] { ded };
+                double[] amt = vatColumns ? new[] { grandTotal, exempt, exp, vTax, vat } : new[] { grandTotal };
                 // Returns are detected only when the table has an IType column. Rows marked SR or
                 // PR get their party text suffixed with the return kind and the referenced bill
                 // number.
@@ -142,7 +142,7 @@ namespace Zenretra.Reports
             d.Rows.Add(new ReportRow(RowKind.Total, gt));
             // The footer text depends on the VAT mode, the book type and whether any return rows
             // were seen.
-            d.FooterNote = (basic
+            d.FooterNote = (vatColumns
                 ? "Prepared as per the IRD purchase / sales book format. Taxable amount = value of goods charged 13% VAT; non-taxable = VAT-exempt goods."
                 : "PAN-registered business (not VAT registered): bills carry no VAT." + (sales ? string.Empty : " VAT paid on suppliers' VAT bills is included in the purchase value."))
                 + " Goods: the first item of the bill (+ number of other items); quantity only when all items have the same unit."
@@ -497,10 +497,10 @@ namespace Zenretra.Reports
                     pAddr = bp.Rows[0]["party_address"] as string;
                 }
             }
-            // When tax is true, the summary shows one Net Amount line instead of the VAT
+            // When noVatBreakdown is true, the summary shows one Net Amount line instead of the VAT
             // breakdown. This covers sales and sales returns dated outside the VAT period, and
             // purchases whose BillType is "P".
-            bool tax = ((inv.Type == "S" || inv.Type == "SR") && !App.IsVat(inv.Date)) || (inv.Type == "P" && inv.BillType == "P");
+            bool noVatBreakdown = ((inv.Type == "S" || inv.Type == "SR") && !App.IsVat(inv.Date)) || (inv.Type == "P" && inv.BillType == "P");
             string title = inv.Type == "S" ? (App.IsVat(inv.Date) ? "INVOICE" : "BILL")
                 : inv.Type == "SR" ? "CREDIT NOTE (SALES RETURN)"
                 : inv.Type == "PR" ? "DEBIT NOTE (PURCHASE RETURN)" : "PURCHASE BILL";
@@ -583,7 +583,7 @@ namespace Zenretra.Reports
                 if (dash > 0) name = name.Substring(dash + 3);   // drop the item code
                 // On a VAT bill, zero-rated lines are starred. The footer note explains the star
                 // when their taxable total is above zero.
-                if (l.VatRate == 0 && !tax) name += " *";
+                if (l.VatRate == 0 && !noVatBreakdown) name += " *";
                 // Other columns mirror the screen grid: code (dropped here — name is enough on paper), batch, expiry.
                 var cells = new List<object> { (sn++).ToString(), name };
                 // Optional cells are added in the same order as their columns, and the fixed five
@@ -601,7 +601,7 @@ namespace Zenretra.Reports
             foreach (InvoiceLine l in inv.Lines) if (l.VatRate == 0) nt += l.Taxable;
             d.Summary.Add(new KeyValuePair<string, double>("Gross Amount", inv.Gross));
             d.Summary.Add(new KeyValuePair<string, double>("Less: Discount", inv.Discount));
-            if (tax) d.Summary.Add(new KeyValuePair<string, double>("Net Amount", inv.Taxable));
+            if (noVatBreakdown) d.Summary.Add(new KeyValuePair<string, double>("Net Amount", inv.Taxable));
             else
             {
                 if (nt > 0) d.Summary.Add(new KeyValuePair<string, double>("Non-taxable Amount *", App.R2(nt)));
@@ -625,7 +625,7 @@ namespace Zenretra.Reports
             d.Signatures.Add(inv.Type == "S" || inv.Type == "SR" ? "Received by" : "Checked by");
             d.Signatures.Add("Prepared by");
             d.Signatures.Add("For " + d.Company);
-            if (nt > 0 && !tax) d.FooterNote = "* VAT-exempt (non-taxable) item.";
+            if (nt > 0 && !noVatBreakdown) d.FooterNote = "* VAT-exempt (non-taxable) item.";
             return d;
         }
         #region Amount in words (Nepalese system)

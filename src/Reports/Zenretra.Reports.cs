@@ -28,8 +28,7 @@ namespace Zenretra.Reports
         private static string Esc(string s)
         {
             var sb = new StringBuilder();
-            string t = s ?? string.Empty;
-            foreach (char c in t)
+            foreach (char c in s ?? string.Empty)
             {
                 char m = c;
                 // Dashes are mapped before the range check, since they lie above 255 and would
