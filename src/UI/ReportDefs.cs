@@ -1,5 +1,5 @@
 /*
- * Builds every report page as a ReportView. Each page gets a title, a help line and RF flags that
+ * Builds every report page as a ReportView. Each page gets a title, a help line and ReportFilters flags that
  * choose its filter controls. It also gets a function that turns the view's current filter values
  * into report data. Some pages add a double-click handler, which reads the clicked row's Tag as a
  * numeric id, and named extra buttons. Unset filters become null captions, so only active filters
@@ -33,7 +33,7 @@ namespace Zenretra.UI
             // empty search gives no caption. Row Tags hold invoice ids.
             return new ReportView("Sales Register (Bikri Khata)",
                 "Sales register in the IRD VAT format, with monthly totals. Double-click a bill to open it.",
-                RF.Range | RF.Customer | RF.Search,
+                ReportFilters.Range | ReportFilters.Customer | ReportFilters.Search,
                 v => ReportBuilder.Register("S", InvoiceService.Register("S", null, v.From, v.To, v.PartyId == 0 ? (long?)null : v.PartyId, v.Search),
                     v.FyName, ReportData.Period(v.From, v.To), PartyFilter(v), v.Search == "" ? null : "Bill no. contains: " + v.Search),
                 (v, r) => ReportView.OpenInvoice(v, Convert.ToInt64(r.Tag)));
@@ -45,7 +45,7 @@ namespace Zenretra.UI
             // belong in both.
             return new ReportView("Purchase Register (Kharid Khata)",
                 "Purchase register in the IRD VAT format, with monthly totals. Double-click a bill to open it.",
-                RF.Range | RF.Supplier | RF.Search,
+                ReportFilters.Range | ReportFilters.Supplier | ReportFilters.Search,
                 v => ReportBuilder.Register("P", InvoiceService.Register("P", null, v.From, v.To, v.PartyId == 0 ? (long?)null : v.PartyId, v.Search),
                     v.FyName, ReportData.Period(v.From, v.To), PartyFilter(v), v.Search == "" ? null : "Bill no. contains: " + v.Search),
                 (v, r) => ReportView.OpenInvoice(v, Convert.ToInt64(r.Tag)));
@@ -53,11 +53,11 @@ namespace Zenretra.UI
 
         public static ReportView PartyStatement()
         {
-            // RF.PartyRequired makes this page depend on a chosen party, so PartyId is passed
+            // ReportFilters.PartyRequired makes this page depend on a chosen party, so PartyId is passed
             // through unchecked here. Row Tags are voucher ids.
             return new ReportView("Party Statement",
                 "All bills, receipts, payments and journals of one party with running balance (matches the party ledger).",
-                RF.Range | RF.AnyParty | RF.PartyRequired,
+                ReportFilters.Range | ReportFilters.AnyParty | ReportFilters.PartyRequired,
                 v => AccountReports.PartyStatement(v.PartyId, v.From, v.To, v.FyName),
                 (v, r) => ReportView.OpenVoucher(v, Convert.ToInt64(r.Tag)));
         }
@@ -68,7 +68,7 @@ namespace Zenretra.UI
             // the row Tag.
             return new ReportView("Ledger",
                 "All transactions of a ledger with running balance. Double-click a line to open its voucher or bill.",
-                RF.Range | RF.Ledger,
+                ReportFilters.Range | ReportFilters.Ledger,
                 v => AccountReports.Ledger(v.LedgerId, v.From, v.To, v.FyName),
                 (v, r) => ReportView.OpenVoucher(v, Convert.ToInt64(r.Tag)));
         }
@@ -79,7 +79,7 @@ namespace Zenretra.UI
         {
             return new ReportView("Stock Summary",
                 "Opening + Purchased - Sold = Closing, valued at weighted average purchase cost (excluding VAT).",
-                RF.Range | RF.Category | RF.Search,
+                ReportFilters.Range | ReportFilters.Category | ReportFilters.Search,
                 v =>
                 {
                     // From and To bound the period, so opening, purchased, sold and closing are
@@ -97,7 +97,7 @@ namespace Zenretra.UI
             // which both the double-click and the letter buttons rely on.
             return new ReportView("Annex 13",
                 "Parties whose sales or purchase (excluding VAT) in the period exceed the limit (default Rs 1,00,000). Select a party and click 'Confirmation Letter'.",
-                RF.Range | RF.Threshold,
+                ReportFilters.Range | ReportFilters.Threshold,
                 v => AccountReports.Annex13(v.From, v.To, v.Threshold, v.FyName),
                 (v, r) => { var m = MainForm.Instance; if (m != null) m.OpenPartyStatement(Convert.ToInt64(r.Tag)); },
                 new KeyValuePair<string, Action<ReportView>>("Confirmation Letter",
@@ -132,7 +132,7 @@ namespace Zenretra.UI
             // behind a movement line.
             return new ReportView("Product Ledger",
                 "Product ledger: opening, every purchase and sale of one product with running balance and value. Double-click a line to open the bill.",
-                RF.Range | RF.Product,
+                ReportFilters.Range | ReportFilters.Product,
                 v => ReportBuilder.ProductMovement(v.ProductId, v.From, v.To, v.FyName),
                 (v, r) => ReportView.OpenInvoice(v, Convert.ToInt64(r.Tag)));
         }
@@ -141,7 +141,7 @@ namespace Zenretra.UI
         {
             return new ReportView("Low Stock",
                 "Products at or below their minimum stock level - the re-order list. Double-click a product to see its Product Ledger.",
-                RF.AsOn | RF.Category | RF.Search,
+                ReportFilters.AsOn | ReportFilters.Category | ReportFilters.Search,
                 v =>
                 {
                     // A null From with only To gives stock as on that date, which the low-stock
@@ -158,7 +158,7 @@ namespace Zenretra.UI
             // Uses only the As-On date; no category, search or year name is passed.
             return new ReportView("Expiry Report",
                 "Batches with an expiry date that still have stock, nearest expiry first.",
-                RF.AsOn,
+                ReportFilters.AsOn,
                 v => ReportBuilder.Expiry(v.To));
         }
 
@@ -167,7 +167,7 @@ namespace Zenretra.UI
             // Has no date flags, so the batch list ignores From and To entirely.
             return new ReportView("Batch-wise Stock",
                 "Stock of each purchase batch with its landed cost and selling price.",
-                RF.Category | RF.Search,
+                ReportFilters.Category | ReportFilters.Search,
                 v => ReportBuilder.BatchStock(v.Category, v.Search, true, v.FyName));
         }
 
@@ -179,7 +179,7 @@ namespace Zenretra.UI
             // ledger ids for the drill-down.
             return new ReportView("Trial Balance",
                 "Closing balances of all ledgers. Double-click a ledger to see its details.",
-                RF.AsOn,
+                ReportFilters.AsOn,
                 v => AccountReports.TrialBalance(v.Fy, v.To),
                 (v, r) => { var m = MainForm.Instance; if (m != null) m.OpenLedger(Convert.ToInt64(r.Tag)); });
         }
@@ -189,7 +189,7 @@ namespace Zenretra.UI
             // Uses the full From–To range, since trading and profit are period figures.
             return new ReportView("Profit & Loss Account",
                 "Trading and profit & loss for the period (periodic stock method).",
-                RF.Range,
+                ReportFilters.Range,
                 v => AccountReports.ProfitLoss(v.From, v.To, v.FyName));
         }
 
@@ -198,7 +198,7 @@ namespace Zenretra.UI
             // A point-in-time statement, so it takes only Fy and the As-On date.
             return new ReportView("Balance Sheet",
                 "Financial position as on the selected date.",
-                RF.AsOn,
+                ReportFilters.AsOn,
                 v => AccountReports.BalanceSheet(v.Fy, v.To));
         }
     }

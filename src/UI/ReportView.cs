@@ -27,7 +27,7 @@ namespace Zenretra.UI
         /// Flags chosen by the report; Has tests them both when building the strip and when
         /// validating inputs.
         /// </summary>
-        private readonly RF _f;
+        private readonly ReportFilters _flags;
         /// <summary>
         /// Report factory; it reads its inputs back through the public parameter properties on this
         /// view.
@@ -58,12 +58,12 @@ namespace Zenretra.UI
         /// </summary>
         private bool _init;
 
-        public ReportView(string title, string subtitle, RF flags, Func<ReportView, ReportData> build,
+        public ReportView(string title, string subtitle, ReportFilters flags, Func<ReportView, ReportData> build,
                           Action<ReportView, ReportRow> drill = null,
                           params KeyValuePair<string, Action<ReportView>>[] extra)
             : base(title, subtitle)
         {
-            _f = flags;
+            _flags = flags;
             _build = build;
             _drill = drill;
 
@@ -79,7 +79,7 @@ namespace Zenretra.UI
             // meet a null.
             _from = new NepDateBox(true);
             _to = new NepDateBox(true);
-            if (Has(RF.Range))
+            if (Has(ReportFilters.Range))
             {
                 bar.Controls.Add(Ui.Lbl("From (BS):"));
                 bar.Controls.Add(_from);
@@ -89,51 +89,51 @@ namespace Zenretra.UI
 
             // An as-on report reuses the 'To' box as its single date, so To carries the as-on
             // date.
-            if (Has(RF.AsOn))
+            if (Has(ReportFilters.AsOn))
             {
                 bar.Controls.Add(Ui.Lbl("As on (BS):"));
                 bar.Controls.Add(_to);
             }
-            if (Has(RF.Customer) || Has(RF.Supplier) || Has(RF.AnyParty))
+            if (Has(ReportFilters.Customer) || Has(ReportFilters.Supplier) || Has(ReportFilters.AnyParty))
             {
                 // The label follows the first matching flag: Customer, then Supplier, then a
                 // generic party.
-                bar.Controls.Add(Ui.Lbl(Has(RF.Customer) ? "Customer:" : Has(RF.Supplier) ? "Supplier:" : "Party:"));
+                bar.Controls.Add(Ui.Lbl(Has(ReportFilters.Customer) ? "Customer:" : Has(ReportFilters.Supplier) ? "Supplier:" : "Party:"));
                 _party = Ui.Combo(240, true);
                 bar.Controls.Add(_party);
             }
 
-            if (Has(RF.Ledger))
+            if (Has(ReportFilters.Ledger))
             {
                 bar.Controls.Add(Ui.Lbl("Ledger:"));
                 _ledger = Ui.Combo(260, true);
                 bar.Controls.Add(_ledger);
             }
 
-            if (Has(RF.Product))
+            if (Has(ReportFilters.Product))
             {
                 bar.Controls.Add(Ui.Lbl("Product:"));
                 _product = Ui.Combo(280, true);
                 bar.Controls.Add(_product);
             }
 
-            if (Has(RF.Category))
+            if (Has(ReportFilters.Category))
             {
                 bar.Controls.Add(Ui.Lbl("Category:"));
                 _cat = Ui.Combo(140);
                 bar.Controls.Add(_cat);
             }
 
-            if (Has(RF.Search))
+            if (Has(ReportFilters.Search))
             {
                 // The same text box serves as a product search beside a category filter, and as a
                 // bill number search otherwise.
-                bar.Controls.Add(Ui.Lbl(Has(RF.Category) ? "Product:" : "Bill No:"));
+                bar.Controls.Add(Ui.Lbl(Has(ReportFilters.Category) ? "Product:" : "Bill No:"));
                 _search = Ui.Txt(120);
                 bar.Controls.Add(_search);
             }
 
-            if (Has(RF.Threshold))
+            if (Has(ReportFilters.Threshold))
             {
                 bar.Controls.Add(Ui.Lbl("Limit Rs:"));
                 _threshold = Ui.Txt(100);
@@ -188,7 +188,7 @@ namespace Zenretra.UI
         /// True only when every bit of f is set in the flags; a combined mask such as Customer plus
         /// Supplier needs both.
         /// </summary>
-        private bool Has(RF f) { return (_f & f) == f; }
+        private bool Has(ReportFilters f) { return (_flags & f) == f; }
 
         /// <summary>
         /// F5 is consumed here; every other key returns false to the caller.
@@ -242,8 +242,8 @@ namespace Zenretra.UI
                         c.SelectedItem = it;
             // For example, typing " cash " with no pick selects an item whose text is "Cash", and
             // that item's Id is returned.
-            var it2 = c.SelectedItem as Item;
-            return it2 == null ? 0 : it2.Id;
+            var selected = c.SelectedItem as Item;
+            return selected == null ? 0 : selected.Id;
         }
         public object SelectedTag
         {
@@ -261,7 +261,7 @@ namespace Zenretra.UI
         {
             // Rows without a Tag, such as headings and totals, are left out.
             var r = new List<object>();
-            if (_data != null) foreach (var row2 in _data.Rows) if (row2.Tag != null) r.Add(row2.Tag);
+            if (_data != null) foreach (var row in _data.Rows) if (row.Tag != null) r.Add(row.Tag);
             return r;
         }
 
@@ -306,17 +306,17 @@ namespace Zenretra.UI
                 // "WHERE 1=1" lets each filter be appended with AND; suppliers are further limited
                 // to party_kind 'Normal'.
                 string sql = "SELECT id, name FROM parties WHERE 1=1";
-                if (Has(RF.Customer)) sql += " AND party_type IN ('Customer','Both')";
-                if (Has(RF.Supplier)) sql += " AND party_type IN ('Supplier','Both') AND party_kind='Normal'";
+                if (Has(ReportFilters.Customer)) sql += " AND party_type IN ('Customer','Both')";
+                if (Has(ReportFilters.Supplier)) sql += " AND party_type IN ('Supplier','Both') AND party_kind='Normal'";
                 // "All" (id 0) is offered only when a party is optional; required-party reports
                 // start with nothing selected.
-                if (!Has(RF.PartyRequired)) _party.Items.Add(new Item(0, "All"));
+                if (!Has(ReportFilters.PartyRequired)) _party.Items.Add(new Item(0, "All"));
                 foreach (DataRow dr in App.Db.Query(sql + " ORDER BY name").Rows)
                     _party.Items.Add(new Item((long)dr["id"], (string)dr["name"]));
                 SelectParty(keep);
                 // When the kept party is gone, an optional-party report falls back to "All", while
                 // a required one stays empty.
-                if (_party.SelectedItem == null && _party.Items.Count > 0 && !Has(RF.PartyRequired)) _party.SelectedIndex = 0;
+                if (_party.SelectedItem == null && _party.Items.Count > 0 && !Has(ReportFilters.PartyRequired)) _party.SelectedIndex = 0;
             }
 
             if (_ledger != null)
@@ -341,7 +341,7 @@ namespace Zenretra.UI
                 _cat.Items.Clear(); _cat.Items.Add("All");
                 foreach (var c in ProductService.Categories()) _cat.Items.Add(c);
                 // A kept category that no longer exists falls back to "All".
-                _cat.SelectedItem = keep != null && _cat.Items.Contains(keep) ? (object)keep : "All";
+                _cat.SelectedItem = keep != null && _cat.Items.Contains(keep) ? keep : "All";
             }
 
             // Set before the run check so that later calls keep selections instead of resetting
@@ -349,14 +349,14 @@ namespace Zenretra.UI
             _init = true;
             // Never auto-run a report that has no party yet: it would show the "pick one" error every
             // time the user returns to the menu. Wait for an explicit Show.
-            if ((Has(RF.PartyRequired) && PartyId == 0) || (Has(RF.Ledger) && LedgerId == 0) || (Has(RF.Product) && ProductId == 0))
+            if ((Has(ReportFilters.PartyRequired) && PartyId == 0) || (Has(ReportFilters.Ledger) && LedgerId == 0) || (Has(ReportFilters.Product) && ProductId == 0))
             {
                 // The grid and _data are cleared, so an earlier result cannot be exported or
                 // drilled while the required choice is missing.
                 _grid.DataSource = null;
                 _data = null;
-                _note.Text = Has(RF.Ledger) ? "  Select a ledger and press Show."
-                    : Has(RF.Product) ? "  Select a product and press Show." : "  Select a party and press Show.";
+                _note.Text = Has(ReportFilters.Ledger) ? "  Select a ledger and press Show."
+                    : Has(ReportFilters.Product) ? "  Select a product and press Show." : "  Select a party and press Show.";
             }
             else RunReport();
         }
@@ -369,17 +369,17 @@ namespace Zenretra.UI
             _from.Value = f.Start;
             // For an as-on report in the current year, To becomes today; otherwise it is the
             // year's end, and From is always the start.
-            _to.Value = Has(RF.AsOn) && f.Contains(DateTime.Today) ? DateTime.Today : f.End;
+            _to.Value = Has(ReportFilters.AsOn) && f.Contains(DateTime.Today) ? DateTime.Today : f.End;
         }
 
         private ReportData Run()
         {
             // All checks run before the factory, so _build is never called with an inverted range
             // or a missing required choice.
-            if (Has(RF.Range) && From > To) throw new BizException("'From' date is after 'To' date.");
-            if (Has(RF.PartyRequired) && PartyId == 0) throw new BizException("Please select a party.");
-            if (Has(RF.Ledger) && LedgerId == 0) throw new BizException("Please select a ledger.");
-            if (Has(RF.Product) && ProductId == 0) throw new BizException("Please select a product.");
+            if (Has(ReportFilters.Range) && From > To) throw new BizException("'From' date is after 'To' date.");
+            if (Has(ReportFilters.PartyRequired) && PartyId == 0) throw new BizException("Please select a party.");
+            if (Has(ReportFilters.Ledger) && LedgerId == 0) throw new BizException("Please select a ledger.");
+            if (Has(ReportFilters.Product) && ProductId == 0) throw new BizException("Please select a product.");
             return _build(this);
         }
 
@@ -452,8 +452,7 @@ namespace Zenretra.UI
             else if (k == RowKind.Alert) e.CellStyle.Font = Ui.Bold;
             // Runs after the row-kind styling, so "CANCELLED" anywhere in a cell turns it red,
             // even on a heading row.
-            var cell = Convert.ToString(e.Value);
-            if (cell.Contains("CANCELLED")) e.CellStyle.ForeColor = Ui.Danger;
+            if (Convert.ToString(e.Value).Contains("CANCELLED")) e.CellStyle.ForeColor = Ui.Danger;
         }
 
         private void Drill(int row)
