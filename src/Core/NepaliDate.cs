@@ -13,7 +13,7 @@ namespace Zenretra.Nepali
 {
     public static class NepaliDate
     {
-        const int FirstYear = 2000;
+        public const int FirstYear = 2000;
         public const int MaxYear = 2099;
 
         static readonly DateTime Anchor = new DateTime(1943, 4, 14);

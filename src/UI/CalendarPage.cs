@@ -85,9 +85,9 @@ namespace Zenretra.UI
             // Steps one BS month with year rollover: month 12 plus 1 gives month 1 of the next
             // year, and month 1 minus 1 gives month 12 of the previous year.
             _m += d; if (_m > 12) { _m = 1; _y++; } else if (_m < 1) { _m = 12; _y--; }
-            // Keeps the year within 2000 to NepaliDate.MaxYear; only the year is clamped, and the
+            // Keeps the year within NepaliDate.FirstYear to NepaliDate.MaxYear; only the year is clamped, and the
             // month keeps its stepped value.
-            if (_y < 2000 || _y > NepaliDate.MaxYear) _y = Math.Max(2000, Math.Min(NepaliDate.MaxYear, _y));
+            if (_y < NepaliDate.FirstYear || _y > NepaliDate.MaxYear) _y = Math.Max(NepaliDate.FirstYear, Math.Min(NepaliDate.MaxYear, _y));
             // Moving months selects the first of the new month, so the side list shows a day that
             // is inside the grid.
             _sel = NepaliDate.ToAD(_y, _m, 1);
@@ -209,7 +209,7 @@ namespace Zenretra.UI
                     if (!(r["party_id"] is DBNull)) foreach (Item it in cbParty.Items) if (it.Id == (long)r["party_id"]) cbParty.SelectedItem = it;
                     amt.Text = Ui.N(Convert.ToDouble(r["amount"])); note.Text = (string)r["note"];
                 }
-                d.Note("The reminder appears in notifications " + 3 + " days before the date and stays until you mark it done.");
+                d.Note("The reminder appears in notifications " + ReminderService.LeadDays + " days before the date and stays until you mark it done.");
                 // The save runs inside Ui.Try, and its boolean result is what OnSave gives back to
                 // the dialog.
                 d.OnSave = () => Ui.Try(() =>

@@ -21,7 +21,7 @@ namespace Zenretra.UI
 
         public ChequePage()
             : base("Cheque Register", "Cheques received and issued that are not cash yet. Clear them when the bank credits / debits the account, or mark them bounced. " +
-                "Valid " + 6 + " months from the cheque date.")
+                "Valid " + ChequeService.ValidMonths + " months from the cheque date.")
         {
             var bar = Ui.Flow(DockStyle.Top);
             bar.Controls.Add(Ui.Lbl("Show:", null));

@@ -29,7 +29,7 @@ namespace Zenretra.UI
             bar.Controls.Add(Ui.Btn("+ New Fiscal Year", Ui.BtnKind.Primary, delegate { New(); }));
             bar.Controls.Add(Ui.Btn("Edit", Ui.BtnKind.Secondary, delegate { Edit(); }));
             bar.Controls.Add(Ui.Btn("Year-end Close && Carry Forward", Ui.BtnKind.Success, delegate { YearEndClose(); }));
-            bar.Controls.Add(Ui.Btn("Reopen Year", Ui.BtnKind.Secondary, delegate { ToggleClose(); }));
+            bar.Controls.Add(Ui.Btn("Reopen Year", Ui.BtnKind.Secondary, delegate { ReopenYear(); }));
             bar.Controls.Add(Ui.Btn("Check / Repair Openings", Ui.BtnKind.Secondary, delegate { CheckOpenings(); }));
             bar.Controls.Add(Ui.Btn("Delete", Ui.BtnKind.Danger, delegate { Delete(); }));
             Body.Controls.Add(Ui.CardPanel(_grid));
@@ -88,7 +88,7 @@ namespace Zenretra.UI
                 // Shrawan of year Y closes in Ashadh of Y+1, and that later date must still
                 // convert.
                 NumericUpDown bsYear = d.Row("BS start year",
-                    new NumericUpDown { Minimum = 2000, Maximum = NepaliDate.MaxYear - 1, Width = Ui.S(120), Font = Ui.Body,
+                    new NumericUpDown { Minimum = NepaliDate.FirstYear, Maximum = NepaliDate.MaxYear - 1, Width = Ui.S(120), Font = Ui.Body,
                         Value = FiscalYearService.CurrentBsYearGuess() });
                 TextBox name = d.Row("Name", Ui.Txt(200));
                 NepDateBox start = d.Row("Opening (1 Shrawan)", new NepDateBox(true));
@@ -152,10 +152,9 @@ namespace Zenretra.UI
         }
 
         /// <summary>
-        /// Despite the name, this only reopens; an open year gets a hint pointing to Year-end Close
-        /// instead.
+        /// Reopens the selected year; an open year gets a hint pointing to Year-end Close instead.
         /// </summary>
-        private void ToggleClose()
+        private void ReopenYear()
         {
             long id = Ui.SelectedId(_grid);
             if (id == 0 || !Ui.RequireAdmin()) return;
