@@ -421,7 +421,7 @@ namespace Zenretra.UI
             if (!Ui.RequireAdmin()) return;
             string problem = BackupService.Validate(path);
             if (problem != null) { Ui.Warn("This file cannot be restored:\n" + problem); return; }
-            DataTable info = BackupService.Info(path); DataRow r = info.Rows[0];
+            DataRow r = BackupService.Info(path).Rows[0];
             if (!Ui.Confirm("RESTORE DATABASE?\n\nBackup file: " + shownName + "\nCompany: " + r["company"] + "\nInvoices: " + r["invoices"] + "   Products: " + r["products"] + "   Parties: " + r["parties"]
                 + (Convert.ToString(r["company"]) != App.CompanyName ? "\n\nWARNING: this backup is of \"" + r["company"] + "\", but the company open now is \"" + App.CompanyName + "\"." : string.Empty)
                 + "\n\nAll current data will be REPLACED by this backup.\nA safety backup of the current data will be made first.\n\nContinue?")) return;

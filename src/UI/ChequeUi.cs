@@ -28,10 +28,9 @@ namespace Zenretra.UI
                 ComboBox bk = d.Row(received ? "Deposit to (our bank)" : "Our bank account", Ui.Combo(200, false));
                 // The id-0 placeholder leaves the bank unchosen and becomes a null DepositBankId.
                 bk.Items.Add(new Item(0, "(choose when cleared)", null));
-                DataTable bt = App.Db.Query("SELECT l.id, l.name FROM ledgers l JOIN account_groups g ON g.id=l.group_id WHERE g.system_key='BANKG' AND l.active=1 ORDER BY l.name");
-                foreach (DataRow r in bt.Rows) bk.Items.Add(new Item((long)r["id"], (string)r["name"], null));
+                foreach (DataRow r in App.Db.Query("SELECT l.id, l.name FROM ledgers l JOIN account_groups g ON g.id=l.group_id WHERE g.system_key='BANKG' AND l.active=1 ORDER BY l.name").Rows) bk.Items.Add(new Item((long)r["id"], (string)r["name"], null));
                 bk.SelectedIndex = 0;
-                d.Note("Until the bank clears it, the amount stays in '" + (received ? "Cheques in Hand" : "Cheques Issued") + "'. Clear or bounce it on the Cheques page.\nA cheque is valid for " + 6 + " months from its date. Post-dated cheques appear in the calendar and notifications.");
+                d.Note("Until the bank clears it, the amount stays in '" + (received ? "Cheques in Hand" : "Cheques Issued") + "'. Clear or bounce it on the Cheques page.\nA cheque is valid for " + ChequeService.ValidMonths + " months from its date. Post-dated cheques appear in the calendar and notifications.");
                 dt.Value = current != null ? current.Date : entryDate;
                 if (current != null)
                 {
@@ -47,7 +46,7 @@ namespace Zenretra.UI
                     // Validity is judged against the entry date, not today: the cheque is rejected
                     // when ChequeService.ValidUntil of its date is earlier than entryDate.
                     if (ChequeService.ValidUntil(dt.Value) < entryDate)
-                    { Ui.Warn("This cheque is older than " + 6 + " months and is no longer valid."); return false; }
+                    { Ui.Warn("This cheque is older than " + ChequeService.ValidMonths + " months and is no longer valid."); return false; }
                     long bid = ((Item)bk.SelectedItem).Id;
                     result = new ChequeDetail { No = no.Text.Trim(), BankName = bank.Text.Trim(), Date = dt.Value, DepositBankId = bid > 0 ? (long?)bid : null };
                     return true;

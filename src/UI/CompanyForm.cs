@@ -111,8 +111,7 @@ namespace Zenretra.UI
             SetCue(_search, "Search company...");
             _search.TextChanged += delegate { Fill(); };
             bar.Controls.Add(_search);
-            Button open = Ui.IconBtn("\uE8A7", "Open", Ui.BtnKind.Primary, delegate { OpenSelected(); });
-            bar.Controls.Add(open);
+            bar.Controls.Add(Ui.IconBtn("\uE8A7", "Open", Ui.BtnKind.Primary, delegate { OpenSelected(); }));
             bar.Controls.Add(Ui.IconBtn("\uE710", "New Company", Ui.BtnKind.Success, delegate { NewCompany(); }));
             bar.Controls.Add(Ui.IconBtn("\uE8B7", "Add Existing", Ui.BtnKind.Secondary, delegate { AddExisting(); }));
             bar.Controls.Add(Ui.IconBtn("\uE74D", "Remove", Ui.BtnKind.Danger, delegate { RemoveSelected(); }));
@@ -174,8 +173,7 @@ namespace Zenretra.UI
             };
             actions.Controls.Add(Ui.Btn("Exit", Ui.BtnKind.Secondary,
                 delegate { DialogResult = DialogResult.Cancel; Close(); }, 0));
-            Button change = Ui.IconBtn("\uE8B7", "Change Data Folder...", Ui.BtnKind.Secondary, delegate { ChangeRoot(); });
-            actions.Controls.Add(change);
+            actions.Controls.Add(Ui.IconBtn("\uE8B7", "Change Data Folder...", Ui.BtnKind.Secondary, delegate { ChangeRoot(); }));
 
             // Docked controls lay out in reverse order of adding: actions takes the bottom edge
             // first, the license strip sits above it, the header tops the search bar, and the list

@@ -40,14 +40,14 @@ namespace Zenretra.UI
         /// disappears at once.
         /// </summary>
         private bool _hover;
-        private readonly Color[] _c;
+        private readonly Color[] _iconColors;
 
         public CompanyTile(CompanyInfo c, int index)
         {
             Info = c;
             // A null name hashes as empty, so every company gets a pair, and the same name gets
             // the same pair within a run.
-            _c = Pal[Math.Abs((c.Name ?? string.Empty).GetHashCode()) % Pal.Length];
+            _iconColors = Pal[Math.Abs((c.Name ?? string.Empty).GetHashCode()) % Pal.Length];
             Size = new Size(Ui.S(320), Ui.S(112));
             Margin = new Padding(0, 0, Ui.S(12), Ui.S(12));
             BackColor = Ui.Bg;
@@ -78,8 +78,8 @@ namespace Zenretra.UI
             // status line red.
             bool bad = Info.Missing || Info.Damaged;
             Gfx.FillRound(g, icon, Ui.S(14),
-                bad ? Color.FromArgb(148, 163, 184) : _c[0],
-                bad ? Color.FromArgb(100, 116, 139) : _c[1], 45f);
+                bad ? Color.FromArgb(148, 163, 184) : _iconColors[0],
+                bad ? Color.FromArgb(100, 116, 139) : _iconColors[1], 45f);
             using (Font f = Ui.F(15f, FontStyle.Bold))
             {
                 TextRenderer.DrawText(g, Info.Initials, f, icon, Color.White,

@@ -23,13 +23,13 @@ namespace Zenretra.UI
         /// These hold the strings last passed to Set and are empty until then; an empty _alert
         /// makes the banner draw the footer text instead of the alert chip.
         /// </summary>
-        string _t1 = string.Empty, _t2 = string.Empty, _fy = string.Empty, _range = string.Empty, _alert = string.Empty;
+        string _title = string.Empty, _subtitle = string.Empty, _fy = string.Empty, _range = string.Empty, _alert = string.Empty;
         public HeroBanner() { BackColor = Ui.Bg; }
         /// <summary>
         /// All five strings are replaced together, and nothing is measured here, because OnPaint
         /// measures and positions everything again on each paint.
         /// </summary>
-        public void Set(string t1, string t2, string fy, string range, string alert) { _t1 = t1; _t2 = t2; _fy = fy; _range = range; _alert = alert; Invalidate(); }
+        public void Set(string title, string subtitle, string fy, string range, string alert) { _title = title; _subtitle = subtitle; _fy = fy; _range = range; _alert = alert; Invalidate(); }
         protected override void OnPaint(PaintEventArgs e)
         {
             var g = e.Graphics; g.Clear(Ui.Bg); g.SmoothingMode = SmoothingMode.AntiAlias;
@@ -57,8 +57,8 @@ namespace Zenretra.UI
                 g.ResetClip();
             }
             int x = Ui.S(26);
-            using (Font t1 = Ui.F(17f, FontStyle.Bold)) TextRenderer.DrawText(g, _t1, t1, new Point(x, Ui.S(9)), Color.White, TextFormatFlags.NoPrefix);
-            using (Font t2 = Ui.F(10.5f, FontStyle.Regular)) TextRenderer.DrawText(g, _t2, t2, new Point(x + 2, Ui.S(43)), Color.FromArgb(191, 219, 254), TextFormatFlags.NoPrefix);
+            using (Font t1 = Ui.F(17f, FontStyle.Bold)) TextRenderer.DrawText(g, _title, t1, new Point(x, Ui.S(9)), Color.White, TextFormatFlags.NoPrefix);
+            using (Font t2 = Ui.F(10.5f, FontStyle.Regular)) TextRenderer.DrawText(g, _subtitle, t2, new Point(x + 2, Ui.S(43)), Color.FromArgb(191, 219, 254), TextFormatFlags.NoPrefix);
 
             // financial-year badge
             int rightLimit = Width;
@@ -133,19 +133,19 @@ namespace Zenretra.UI
         /// zero is muted.
         /// </summary>
         readonly int _dir;
-        readonly Color _c;
+        readonly Color _accent;
         readonly List<double> _spark;
         readonly bool _neg;
         public KpiCard(string label, string value, string trend, int dir, Color accent, string glyph, List<double> spark = null, bool negative = false)
         {
             // A null spark list becomes an empty one, so OnPaint can read Count without a null
             // check.
-            _label = label; _value = value; _trend = trend; _dir = dir; _c = accent; _glyph = glyph; _spark = spark ?? new List<double>(); _neg = negative;
+            _label = label; _value = value; _trend = trend; _dir = dir; _accent = accent; _glyph = glyph; _spark = spark ?? new List<double>(); _neg = negative;
             Dock = DockStyle.Fill; BackColor = Ui.Bg; Margin = new Padding(Ui.S(6));
             Resize += (s, e) => Invalidate();
         }
         public string Label { get { return _label; } }
-        public Color Accent { get { return _c; } }
+        public Color Accent { get { return _accent; } }
         public string Glyph { get { return _glyph; } }
         protected override void OnPaint(PaintEventArgs e)
         {
@@ -162,7 +162,7 @@ namespace Zenretra.UI
             using (GraphicsPath cp = Gfx.Round(new RectangleF(1, 1, Width - 3, Height - 4), Ui.S(14)))
             {
                 g.SetClip(cp);
-                using (var ab = new SolidBrush(_c))
+                using (var ab = new SolidBrush(_accent))
                     if (Skin.Classic) g.FillRectangle(ab, 0, 0, Width, Ui.S(4));
                     else g.FillRectangle(ab, 0, 0, Ui.S(4), Height);
 
@@ -184,9 +184,9 @@ namespace Zenretra.UI
                         // Two extra corners below the baseline close the curve into an area, which
                         // the gradient fills from alpha 70 at the top fading to 0 at the bottom.
                         var poly = new List<PointF>(pts); poly.Add(new PointF(px + w, bottom + Ui.S(6))); poly.Add(new PointF(px, bottom + Ui.S(6)));
-                        using (var lb = new LinearGradientBrush(new RectangleF(px, bottom - amp - 2, w, amp + Ui.S(10)), Color.FromArgb(70, _c), Color.FromArgb(0, _c), 90f))
+                        using (var lb = new LinearGradientBrush(new RectangleF(px, bottom - amp - 2, w, amp + Ui.S(10)), Color.FromArgb(70, _accent), Color.FromArgb(0, _accent), 90f))
                             g.FillPolygon(lb, poly.ToArray());
-                        using (var pen = new Pen(_c, Ui.S(2)) { LineJoin = LineJoin.Round }) g.DrawCurve(pen, pts.ToArray(), 0.4f);
+                        using (var pen = new Pen(_accent, Ui.S(2)) { LineJoin = LineJoin.Round }) g.DrawCurve(pen, pts.ToArray(), 0.4f);
                     }
                 }
                 g.ResetClip();
@@ -197,11 +197,11 @@ namespace Zenretra.UI
             var iconR = new Rectangle(Ui.S(20), Ui.S(20), size, size);
             if (Skin.Classic)
             {
-                Icons.Draw(g, _glyph, string.Empty, iconR, _c, 19f);
+                Icons.Draw(g, _glyph, string.Empty, iconR, _accent, 19f);
             }
             else
             {
-                using (var badgeB = new LinearGradientBrush(iconR, Gfx.Mix(_c, Color.White, .15f), _c, 45f)) g.FillEllipse(badgeB, iconR);
+                using (var badgeB = new LinearGradientBrush(iconR, Gfx.Mix(_accent, Color.White, .15f), _accent, 45f)) g.FillEllipse(badgeB, iconR);
                 Icons.Draw(g, _glyph, string.Empty, iconR, Color.White, 15f);
             }
 
@@ -210,15 +210,15 @@ namespace Zenretra.UI
             int tx = Ui.S(80), tw = Width - tx - Ui.S(10);
             using (Font lf = Ui.F(10.5f, Skin.Classic ? FontStyle.Bold : FontStyle.Regular))
                 TextRenderer.DrawText(g, _label, lf, new Rectangle(tx, Ui.S(18), tw, Ui.S(22)), Skin.Classic ? Skin.CNavText : Ui.Text, TextFormatFlags.EndEllipsis | TextFormatFlags.NoPrefix);
-            float size0 = 17f;
-            Font vf = Ui.F(size0, FontStyle.Bold);
+            float valueFontSize = 17f;
+            Font vf = Ui.F(valueFontSize, FontStyle.Bold);
             // The value font drops one point at a time from 17 until the text fits tw, stopping at
             // 10 even if it still overflows; each font it replaces is disposed.
-            while (size0 > 10f && TextRenderer.MeasureText(_value, vf, Size.Empty, TextFormatFlags.NoPrefix).Width > tw) { size0--; vf.Dispose(); vf = Ui.F(size0, FontStyle.Bold); }
+            while (valueFontSize > 10f && TextRenderer.MeasureText(_value, vf, Size.Empty, TextFormatFlags.NoPrefix).Width > tw) { valueFontSize--; vf.Dispose(); vf = Ui.F(valueFontSize, FontStyle.Bold); }
             TextRenderer.DrawText(g, _value, vf, new Rectangle(tx - Ui.S(2), Ui.S(42), tw + Ui.S(4), Ui.S(34)),
                 _neg ? Ui.Danger : Ui.Text, TextFormatFlags.NoPrefix | TextFormatFlags.VerticalCenter);
             vf.Dispose();
-            Color tc = _dir > 0 ? Color.FromArgb(22, 163, 74) : _dir < 0 ? Color.FromArgb(220, 38, 38) : Ui.Muted;
+            Color tc = _dir > 0 ? Ui.Success : _dir < 0 ? Ui.Danger : Ui.Muted;
             // Only the exact text "No change" with a zero direction gets a dash prefix; any other
             // trend string is shown as given.
             string trendText = _dir == 0 && _trend == "No change" ? "— No change" : _trend;
@@ -302,11 +302,11 @@ namespace Zenretra.UI
         /// </summary>
         readonly static Font F = Ui.F(8.5f, FontStyle.Regular);
         /// <summary>
-        /// CA fills the sales bars and CB the purchase bars, matching the legend's dots.
+        /// SalesColor fills the sales bars and PurchaseColor the purchase bars, matching the legend's dots.
         /// </summary>
-        readonly static Color CA = Color.FromArgb(59, 91, 255), CB = Color.FromArgb(155, 109, 255);
+        readonly static Color SalesColor = Color.FromArgb(59, 91, 255), PurchaseColor = Color.FromArgb(155, 109, 255);
         List<string> _labels = new List<string>();
-        List<double> _a = new List<double>(), _b = new List<double>();
+        List<double> _sales = new List<double>(), _purchases = new List<double>();
         public BarChart() { BackColor = Color.White; }
         /// <summary>
         /// The lists are stored by reference; a and b are indexed by label position, so each needs
@@ -314,7 +314,7 @@ namespace Zenretra.UI
         /// </summary>
         public void SetData(List<string> labels, List<double> a, List<double> b)
         {
-            _labels = labels; _a = a; _b = b; Invalidate();
+            _labels = labels; _sales = a; _purchases = b; Invalidate();
         }
         /// <summary>
         /// Values are abbreviated in crore (1e7), lakh (1e5) and thousands, with at most one
@@ -337,26 +337,26 @@ namespace Zenretra.UI
                 TextRenderer.DrawText(g, "No fiscal year selected.", F, new Point(10, 10), Ui.Muted);
                 return;
             }
-            // top is the y coordinate of the baseline and padT the upper plot bound, so bar
-            // heights are scaled to top minus padT.
-            int left = Ui.S(52), top = Height - Ui.S(26), padT = Ui.S(24), right = Width - Ui.S(10);
+            // baseline is the y coordinate of the bars' foot and padT the upper plot bound, so bar
+            // heights are scaled to baseline minus padT.
+            int left = Ui.S(52), baseline = Height - Ui.S(26), padT = Ui.S(24), right = Width - Ui.S(10);
             // The floor of 1000 gives an empty or tiny data set a usable scale, and DefaultIfEmpty
             // stops Max from throwing on an empty list.
-            double max = Math.Max(1000, Math.Max(_a.DefaultIfEmpty(0).Max(), _b.DefaultIfEmpty(0).Max()));
+            double max = Math.Max(1000, Math.Max(_sales.DefaultIfEmpty(0).Max(), _purchases.DefaultIfEmpty(0).Max()));
             // The axis maximum is rounded up to a multiple of the largest power of ten not above
             // max. For example, 43,200 gives a step of 10,000 and an axis top of 50,000, so the
             // grid labels read 0, 12.5 K, 25 K, 37.5 K and 50 K.
             double step = Math.Pow(10, Math.Floor(Math.Log10(max)));
-            double top_ = Math.Ceiling(max / step) * step;
+            double axisMax = Math.Ceiling(max / step) * step;
             using (var gp = new Pen(Color.FromArgb(226, 232, 240)))
             {
                 for (int i = 0; i <= 4; i++)
                 {
                     // Five gridlines are spaced evenly from the baseline up to padT, each with its
                     // value right-aligned in the left margin and centred on the line.
-                    int y = top - (int)((top - padT) * i / 4.0);
+                    int y = baseline - (int)((baseline - padT) * i / 4.0);
                     g.DrawLine(gp, left, y, right, y);
-                    TextRenderer.DrawText(g, Short(top_ * i / 4.0), F, new Rectangle(0, y - 8, left - 6, 16), Ui.Muted, TextFormatFlags.Right);
+                    TextRenderer.DrawText(g, Short(axisMax * i / 4.0), F, new Rectangle(0, y - 8, left - 6, 16), Ui.Muted, TextFormatFlags.Right);
                 }
             }
             int n = _labels.Count;
@@ -368,12 +368,12 @@ namespace Zenretra.UI
                 float x = left + i * groupW + groupW * 0.16f;
                 // Heights are proportional to the rounded axis top; bars under one pixel,
                 // including negative values, are not drawn.
-                float ha = (float)((top - padT) * _a[i] / top_), hb = (float)((top - padT) * _b[i] / top_);
+                float ha = (float)((baseline - padT) * _sales[i] / axisMax), hb = (float)((baseline - padT) * _purchases[i] / axisMax);
                 int r = Math.Max(2, (int)(bar / 3f));
                 // Each bar rectangle extends r below the baseline so its rounded bottom corners
                 // fall outside the plot, where the strip painted afterwards covers them.
-                if (ha >= 1) Gfx.FillRound(g, new Rectangle((int)x, (int)(top - ha), (int)bar, (int)ha + r), r, Color.FromArgb(96, 125, 255), CA, 90f);
-                if (hb >= 1) Gfx.FillRound(g, new Rectangle((int)(x + bar + 3), (int)(top - hb), (int)bar, (int)hb + r), r, Color.FromArgb(185, 150, 255), CB, 90f);
+                if (ha >= 1) Gfx.FillRound(g, new Rectangle((int)x, (int)(baseline - ha), (int)bar, (int)ha + r), r, Color.FromArgb(96, 125, 255), SalesColor, 90f);
+                if (hb >= 1) Gfx.FillRound(g, new Rectangle((int)(x + bar + 3), (int)(baseline - hb), (int)bar, (int)hb + r), r, Color.FromArgb(185, 150, 255), PurchaseColor, 90f);
             }
             // labels — shortened when they do not fit the group width
             for (int i = 0; i < n; i++)
@@ -382,20 +382,20 @@ namespace Zenretra.UI
                 // A label is cut to four characters only when it is too wide and longer than four;
                 // shorter labels are drawn whole even if they overflow.
                 if (TextRenderer.MeasureText(lab, F).Width > groupW - 2 && lab.Length > 4) lab = lab.Substring(0, 4);
-                TextRenderer.DrawText(g, lab, F, new Rectangle((int)(left + i * groupW), top + 6, (int)groupW, 16),
+                TextRenderer.DrawText(g, lab, F, new Rectangle((int)(left + i * groupW), baseline + 6, (int)groupW, 16),
                     Ui.Muted, TextFormatFlags.HorizontalCenter | TextFormatFlags.NoPrefix | TextFormatFlags.SingleLine);
             }
             // This background strip hides the rounded bar bottoms below the baseline, so it must
             // come after the bars, and the axis line is drawn over it.
-            using (var bg = new SolidBrush(BackColor)) g.FillRectangle(bg, left, top + 1, right - left, Ui.S(4));
-            using (var ax = new Pen(Color.FromArgb(203, 213, 225))) g.DrawLine(ax, left, top, right, top);
+            using (var bg = new SolidBrush(BackColor)) g.FillRectangle(bg, left, baseline + 1, right - left, Ui.S(4));
+            using (var ax = new Pen(Color.FromArgb(203, 213, 225))) g.DrawLine(ax, left, baseline, right, baseline);
 
             // legend
-            using (var ba = new SolidBrush(CA)) g.FillEllipse(ba, right - Ui.S(170), 4, Ui.S(12), Ui.S(12));
+            using (var ba = new SolidBrush(SalesColor)) g.FillEllipse(ba, right - Ui.S(170), 4, Ui.S(12), Ui.S(12));
             // The legend entries sit at fixed offsets from the right edge, so they move with the
             // chart's width.
             TextRenderer.DrawText(g, "Sales", F, new Point(right - Ui.S(152), 2), Ui.Text);
-            using (var bb = new SolidBrush(CB)) g.FillEllipse(bb, right - Ui.S(95), 4, Ui.S(12), Ui.S(12));
+            using (var bb = new SolidBrush(PurchaseColor)) g.FillEllipse(bb, right - Ui.S(95), 4, Ui.S(12), Ui.S(12));
             TextRenderer.DrawText(g, "Purchase", F, new Point(right - Ui.S(77), 2), Ui.Text);
         }
     }

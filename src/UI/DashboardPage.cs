@@ -351,8 +351,8 @@ namespace Zenretra.UI
 
             double[] cur = side(asOf);
             double[] prv = side(prevAsOf);
-            // wl receives the low-stock count used by the Stock Value card.
-            int wl; double stockCur = StockService.TotalValue(null, false, out wl);
+            // lowStockCount receives the low-stock count used by the Stock Value card.
+            int lowStockCount; double stockCur = StockService.TotalValue(null, false, out lowStockCount);
             double stockPrv = stockV(prevAsOf);
 
             double netCur = fy != null ? AccountReports.ComputePL(docFrom, docTo, null).NetProfit : 0;
@@ -395,17 +395,17 @@ namespace Zenretra.UI
                     bm++; if (bm > 12) { bm = 1; by++; }
                 }
             }
-            List<double> spDummy = new List<double>();
-            List<double> spDummy2 = new List<double>();
+            List<double> spSales = new List<double>();
+            List<double> spPurchases = new List<double>();
             // Copies sales and purchase values for only as many months as the other sparklines
             // have, so all card sparklines have the same number of points.
-            for (int i = 0; i < spCash.Count; i++) { spDummy.Add(monthSales[i]); spDummy2.Add(monthPur[i]); }
+            for (int i = 0; i < spCash.Count; i++) { spSales.Add(monthSales[i]); spPurchases.Add(monthPur[i]); }
 
             int dir;
             // Arguments are evaluated left to right, so Trend sets dir before dir is read in the
             // same call.
-            _cardList.Add(new KpiCard("Sales (FY)", "Rs " + Ui.N(salesFy), Trend(salesFy, salesPrevFy, out dir), dir, Color.FromArgb(37, 99, 235), "\uE9D2", spDummy));
-            _cardList.Add(new KpiCard("Purchase (FY)", "Rs " + Ui.N(purFy), Trend(purFy, purPrevFy, out dir), dir, Color.FromArgb(249, 115, 22), "\uE719", spDummy2));
+            _cardList.Add(new KpiCard("Sales (FY)", "Rs " + Ui.N(salesFy), Trend(salesFy, salesPrevFy, out dir), dir, Color.FromArgb(37, 99, 235), "\uE9D2", spSales));
+            _cardList.Add(new KpiCard("Purchase (FY)", "Rs " + Ui.N(purFy), Trend(purFy, purPrevFy, out dir), dir, Color.FromArgb(249, 115, 22), "\uE719", spPurchases));
             _cardList.Add(new KpiCard(netCur >= 0 ? "Net Profit (FY to date)" : "Net Loss (FY to date)", "Rs " + Ui.N(Math.Abs(netCur)), Trend(netCur, netPrv, out dir), dir, Color.FromArgb(124, 58, 237), "\uE9D2", spProfit, netCur < 0));
             _cardList.Add(new KpiCard("Cash & Bank", "Rs " + Ui.N(cur[0]), Trend(cur[0], prv[0], out dir), dir, Color.FromArgb(16, 185, 129), "\uE825", spCash));
             _cardList.Add(new KpiCard("Receivables", "Rs " + Ui.N(cur[1]), Trend(cur[1], prv[1], out dir), dir, Color.FromArgb(34, 197, 94), "\uE896", spRecv));
@@ -413,7 +413,7 @@ namespace Zenretra.UI
             _cardList.Add(new KpiCard("Payables", "Rs " + Ui.N(cur[2]), Trend(cur[2], prv[2], out dir), -dir, Color.FromArgb(236, 72, 153), "\uE898", spPay));
             // With any low-stock products, the trend text is replaced by their count, the
             // direction is forced to -1 and Trend is not called.
-            _cardList.Add(new KpiCard("Stock Value", "Rs " + Ui.N(stockCur), wl > 0 ? wl + " product(s) low on stock" : Trend(stockCur, stockPrv, out dir), wl > 0 ? -1 : dir, Color.FromArgb(6, 182, 212), "\uE7B8", spStock));
+            _cardList.Add(new KpiCard("Stock Value", "Rs " + Ui.N(stockCur), lowStockCount > 0 ? lowStockCount + " product(s) low on stock" : Trend(stockCur, stockPrv, out dir), lowStockCount > 0 ? -1 : dir, Color.FromArgb(6, 182, 212), "\uE7B8", spStock));
             // Compares magnitudes, so a change between payable and credit is judged by size alone.
             if (App.VatNow)
                 _cardList.Add(new KpiCard(vatBal >= 0 ? "VAT Payable (FY)" : "VAT Credit (FY)", "Rs " + Ui.N(Math.Abs(vatBal)), Trend(Math.Abs(vatBal), Math.Abs(vatBalPrev), out dir), dir, Color.FromArgb(139, 92, 246), "\uE8EF", spVat));

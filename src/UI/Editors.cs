@@ -246,9 +246,8 @@ namespace Zenretra.UI
         {
             // This table is not cached; each call queries again. The gkey column is returned but
             // is not among the columns PickLedger shows.
-            DataTable t = App.Db.Query("SELECT l.id, l.name AS Ledger, g.name AS [Group], g.system_key AS gkey "
+            return App.Db.Query("SELECT l.id, l.name AS Ledger, g.name AS [Group], g.system_key AS gkey "
                 + "FROM ledgers l JOIN account_groups g ON g.id=l.group_id WHERE l.active=1 ORDER BY l.name");
-            return t;
         }
 
         /// <summary>Searchable ledger pick list. Returns the row or null.</summary>

@@ -192,8 +192,7 @@ namespace Zenretra.UI
         /// </summary>
         public int NewLine()
         {
-            int i = Rows.Add();
-            return i;
+            return Rows.Add();
         }
 
         /// <summary>

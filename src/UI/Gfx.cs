@@ -186,7 +186,7 @@ namespace Zenretra.UI
             // A header whose active screen sits among its children; while collapsed (not Expanded)
             // it keeps a dark fill in the modern skin and full-brightness text so the user can
             // still see where the active screen lives.
-            bool relic = IsHeader && HasActiveChild;
+            bool headerOfActive = IsHeader && HasActiveChild;
             // Indented sub-items shift their plate right by Ui.S(38) to leave room for the
             // connectors, except when the sidebar is collapsed.
             if (Indent && !Collapsed) r = new Rectangle(Ui.S(38), 0, Width - Ui.S(38), Height);
@@ -209,11 +209,11 @@ namespace Zenretra.UI
                 Gfx.FillRound(g, r, rad, Gfx.Pill1, Gfx.Pill2);
             else if (_hover)
                 Gfx.FillRound(g, r, rad, Gfx.Navy2);
-            else if (relic && !Expanded)
+            else if (headerOfActive && !Expanded)
                 Gfx.FillRound(g, r, rad, Color.FromArgb(24, 36, 104));
 
             Color fg = Active ? Color.White : Indent ? (_hover ? Color.White : Color.FromArgb(190, 199, 235))
-                                                     : Color.FromArgb(_hover || Expanded || relic ? 255 : 232, 236, 252);
+                                                     : Color.FromArgb(_hover || Expanded || headerOfActive ? 255 : 232, 236, 252);
             Color ic = Active ? Color.White : Indent ? Color.FromArgb(150, 162, 215) : Color.FromArgb(205, 214, 250);
             // The classic skin replaces the computed colours with the skin's text and icon
             // colours, keeping white only on the active button.

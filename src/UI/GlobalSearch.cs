@@ -54,7 +54,7 @@ namespace Zenretra.UI
             string ql = q.ToLowerInvariant();
             // Counts page hits; the loop stops after the fourth so menu matches never crowd the
             // list.
-            int gp = 0;
+            int pageHits = 0;
             foreach (var pg in pages)
             {
                 // Aliases are already lower case, so for Sales Invoice the haystack is "sales
@@ -72,7 +72,7 @@ namespace Zenretra.UI
                 hits.Add(new SearchHit { Group = "Go to", Title = pg, Detail = "Open page",
                     Glyph = glyphs.TryGetValue(pg, out gl) ? gl : "\uE80F",
                     Open = delegate { m.Navigate(pRef); } });
-                if (++gp >= 4) break;
+                if (++pageHits >= 4) break;
             }
 
             // ---------- 2) data groups (huge DBs: capped, parameterized) ----------
@@ -83,7 +83,7 @@ namespace Zenretra.UI
             // Rights are read once: reports decides whether party, product and ledger hits open
             // reports, sales and purchase filter bills, and reports or vouchers gates the voucher
             // group.
-            bool rep = Perm.Has("reports"), canS = Perm.Has("sales"), canP = Perm.Has("purchase");
+            bool canReport = Perm.Has("reports"), canSales = Perm.Has("sales"), canPurchase = Perm.Has("purchase");
 
             // Parties (Normal only)
             var prs = App.Db.Query(
@@ -105,8 +105,8 @@ namespace Zenretra.UI
                 // With reports rights the hit opens this party's statement and the detail says so;
                 // without, it only opens the Parties page.
                 hits.Add(new SearchHit { Group = "Parties", Title = (string)r["name"],
-                    Detail = det + (rep ? "   → Party Statement" : ""), Glyph = "\uE716",
-                    Open = delegate { if (rep) m.OpenPartyStatement(id); else m.Navigate("Parties"); } });
+                    Detail = det + (canReport ? "   → Party Statement" : ""), Glyph = "\uE716",
+                    Open = delegate { if (canReport) m.OpenPartyStatement(id); else m.Navigate("Parties"); } });
             }
 
             // Products (code, name, HS code)
@@ -121,8 +121,8 @@ namespace Zenretra.UI
                 string det = "Code " + r["code"] + "  ·  " + r["unit"] + "  ·  Rate " + Ui.N(Convert.ToDouble(r["sales_price"]))
                     + ((string)r["hs"] != "" ? "  ·  HS " + r["hs"] : "");
                 hits.Add(new SearchHit { Group = "Products", Title = (string)r["name"],
-                    Detail = det + (rep ? "   → Product Ledger" : ""), Glyph = "\uE7B8",
-                    Open = delegate { if (rep) m.OpenProductLedger(id); else m.Navigate("Products"); } });
+                    Detail = det + (canReport ? "   → Product Ledger" : ""), Glyph = "\uE7B8",
+                    Open = delegate { if (canReport) m.OpenProductLedger(id); else m.Navigate("Products"); } });
             }
 
             // Invoices / credit notes / debit notes — invoice no or party name.
@@ -138,25 +138,25 @@ namespace Zenretra.UI
             foreach (DataRow r in invs.Rows)
             {
                 long id = Convert.ToInt64(r["id"]);
-                string tc = (string)r["inv_type"];
-                bool sale = (tc == "S" || tc == "SR");
+                string invType = (string)r["inv_type"];
+                bool sale = (invType == "S" || invType == "SR");
                 // S and SR count as sales and every other type as purchase; since rows are dropped
                 // after the query, this group can show fewer than PerGroup bills.
-                if ((sale && !canS) || (!sale && !canP)) continue;
-                string det = InvoiceService.TypeName(tc)
-                    + (tc == "SR" ? " (credit note)" : (tc == "PR" ? " (debit note)" : ""))
+                if ((sale && !canSales) || (!sale && !canPurchase)) continue;
+                string det = InvoiceService.TypeName(invType)
+                    + (invType == "SR" ? " (credit note)" : (invType == "PR" ? " (debit note)" : ""))
                     + "  ·  " + NepaliDate.ToBS(r["inv_date"]) + "  ·  " + r["party"] + "  ·  Rs " + Ui.N(Convert.ToDouble(r["grand_total"]))
                     + "  ·  FY " + r["fy"];
                 // Both return types share one icon; otherwise sales and purchases each get their
                 // own.
-                string gly = (tc == "SR" || tc == "PR") ? "\uE7A7" : (sale ? "\uE7BF" : "\uE719");
+                string gly = (invType == "SR" || invType == "PR") ? "\uE7A7" : (sale ? "\uE7BF" : "\uE719");
                 // The invoice view is opened first and the current page refreshed afterwards.
                 hits.Add(new SearchHit { Group = "Bills & Returns", Title = (string)r["inv_no"], Detail = det, Glyph = gly,
                     Open = delegate { ReportView.OpenInvoice(m, id); m.RefreshCurrent(); } });
             }
 
             // Vouchers (Journal / Receipt / Payment / Contra — not those generated from invoices)
-            if (Perm.Has("vouchers") || rep)
+            if (Perm.Has("vouchers") || canReport)
             {
                 // invoice_id IS NULL leaves out vouchers posted by invoices, which are reached
                 // through Bills & Returns; the rest come current fiscal year first, then newest.
@@ -176,7 +176,7 @@ namespace Zenretra.UI
             }
 
             // Ledgers (only those not tied to a party — party ledgers live in their party)
-            if (rep)
+            if (canReport)
             {
                 // Shown only with reports rights because each hit opens a ledger report; ledgers
                 // linked to a party are excluded.
@@ -351,9 +351,9 @@ namespace Zenretra.UI
             // Height is 12 padding, 28 per group header, 46 per row and 32 for the footer, all
             // scaled: 2 groups with 5 hits give 12 + 56 + 230 + 32 = 330; no hits give a fixed 64
             // for the message.
-            int h2 = hits.Count == 0 ? Ui.S(8 + 56) : (Ui.S(12) + groups * Ui.S(28) + hits.Count * Ui.S(46) + Ui.S(32));
+            int popupHeight = hits.Count == 0 ? Ui.S(8 + 56) : (Ui.S(12) + groups * Ui.S(28) + hits.Count * Ui.S(46) + Ui.S(32));
             // Content past the 560 cap is cut off while painting, not scrolled.
-            Size = new Size(width, Math.Min(h2, Ui.S(560)));
+            Size = new Size(width, Math.Min(popupHeight, Ui.S(560)));
             Invalidate();
         }
 

@@ -86,7 +86,7 @@ namespace Zenretra.UI {
     // footer
     Label _gross, _discount, _taxable, _vatAmt, _extra, _grand, _words;
     // import expenses
-    EntryGrid _exp;
+    EntryGrid _expenseGrid;
     Panel _expPanel;
     RoundButton _vatBillBtn, _panBillBtn;
 
@@ -198,9 +198,9 @@ namespace Zenretra.UI {
       {
         // The Expenses button shows or hides the expense panel, then rewrites its own caption with
         // the expense count and sum.
-        var expToggleStyled = _expToggle = (RoundButton)Ui.Btn("Expenses", Ui.BtnKind.Secondary,
+        _expToggle = (RoundButton)Ui.Btn("Expenses", Ui.BtnKind.Secondary,
           delegate { _expPanel.Visible = !_expPanel.Visible; ShowExpToggle(); });
-        expToggleStyled.TabStop = false;
+        _expToggle.TabStop = false;
       }
       _importBar.Controls.Add(_vatBillBtn);
       _importBar.Controls.Add(_panBillBtn);
@@ -337,24 +337,24 @@ namespace Zenretra.UI {
       gridPanel.Controls.Add(keys);
 
       // ===== import expenses panel (other direct expenses)
-      _exp = new EntryGrid();
-      _exp.AddLookupCol("ledger", "Other direct expense (transport, labour, clearing...)", 260);
-      _exp.AddCol("amount", "Amount", 90, false, true, N);
-      _exp.AddLookupCol("paid", "Paid from (cash / bank / party)", 220);
+      _expenseGrid = new EntryGrid();
+      _expenseGrid.AddLookupCol("ledger", "Other direct expense (transport, labour, clearing...)", 260);
+      _expenseGrid.AddCol("amount", "Amount", 90, false, true, N);
+      _expenseGrid.AddLookupCol("paid", "Paid from (cash / bank / party)", 220);
       // Hidden ids of the expense ledger and the paid-from ledger, kept as text; Expenses parses
       // them and treats empty as 0.
-      var leId = _exp.AddCol("lid", "lid", 5, true, false, N); leId.Visible = false;
-      var peId = _exp.AddCol("pid", "pid", 5, true, false, N); peId.Visible = false;
-      _exp.LookupRequested += delegate(int row, string col, string text) { PickExpenseLedger(row, col, text); };
+      _expenseGrid.AddCol("lid", "lid", 5, true, false, N).Visible = false;
+      _expenseGrid.AddCol("pid", "pid", 5, true, false, N).Visible = false;
+      _expenseGrid.LookupRequested += delegate(int row, string col, string text) { PickExpenseLedger(row, col, text); };
       // Any expense edit refreshes the totals, because expenses change the grand total and the
       // landed cost.
-      _exp.CellValueChanged += delegate(object s, DataGridViewCellEventArgs e) { if (!_loading) RecalcTotals(); };
-      _exp.LinesChanged += RecalcTotals;
+      _expenseGrid.CellValueChanged += delegate(object s, DataGridViewCellEventArgs e) { if (!_loading) RecalcTotals(); };
+      _expenseGrid.LinesChanged += RecalcTotals;
       // Hidden until the bill is an import; ApplyImport also hides it whenever import is switched
       // off.
       _expPanel = new Panel { Dock = DockStyle.Bottom, Height = Ui.S(128), BackColor = Color.White,
         Padding = new Padding(Ui.S(8), Ui.S(4), Ui.S(8), Ui.S(4)), Visible = false };
-      _expPanel.Controls.Add(_exp);
+      _expPanel.Controls.Add(_expenseGrid);
       var expNote = new Label { Dock = DockStyle.Top, Height = Ui.S(20), Text = "Import expenses - spread over the lines by value (landed cost). VAT is entered per line in the VAT column.", ForeColor = Ui.Muted, Font = Ui.F(9f) };
       _expPanel.Controls.Add(expNote);
 
@@ -372,7 +372,7 @@ namespace Zenretra.UI {
       _extra = TotalRow(totals, "Customs / Other exp.", false);
       // ApplyTaxView finds this row's caption as the control just before _vatAmt, so the
       // caption/value order in TotalRow must stay as it is.
-      _vatAmt = TotalRow(totals, "VAT 13%".ToString(), false);
+      _vatAmt = TotalRow(totals, "VAT 13%", false);
       _grand = TotalRow(totals, "Grand Total", true);
       var left = new Panel { Dock = DockStyle.Fill, BackColor = Ui.Bg };
       _words = new Label { Dock = DockStyle.Top, Height = Ui.S(44), ForeColor = Ui.Muted, Font = Ui.F(9.5f, FontStyle.Italic), Padding = new Padding(0, Ui.S(4), Ui.S(10), 0) };
@@ -383,7 +383,7 @@ namespace Zenretra.UI {
         var save = Ui.Btn("Save  (Ctrl+S)", Ui.BtnKind.Primary, delegate { Save(false); });
         btns.Controls.Add(save);
         // Both grids get the save button as their ExitTo target.
-        _grid.ExitTo = save; _exp.ExitTo = save;
+        _grid.ExitTo = save; _expenseGrid.ExitTo = save;
         if (id == 0) btns.Controls.Add(Ui.Btn("Save && New", Ui.BtnKind.Secondary, delegate { Save(true); }));
         btns.Controls.Add(Ui.Btn("Remove Line", Ui.BtnKind.Danger, delegate { _grid.RemoveCurrentLine(); }));
       }
@@ -470,7 +470,7 @@ namespace Zenretra.UI {
         foreach (var c in new Control[] { _no, _date, _party, _remarks, _mode, _bank, newParty, _import,
           _customsFrom, _vatBillBtn, _panBillBtn, _batchBox, _marginBox, _supTotalBox }) c.Enabled = false;
         _grid.ReadOnly = true; _grid.LookupColumns.Clear();
-        _exp.ReadOnly = true; _exp.LookupColumns.Clear();
+        _expenseGrid.ReadOnly = true; _expenseGrid.LookupColumns.Clear();
         if (App.Session.Fy.Closed) Text += "  (fiscal year closed - read only)";
       }
 
@@ -505,7 +505,7 @@ namespace Zenretra.UI {
     /// </summary>
     void AskCheque() {
       var c = ChequeUi.Ask(this, _cheque, IsSale, _date.Value);
-      if (c != null) _cheque = (ChequeDetail)c;
+      if (c != null) _cheque = c;
       ShowCheque();
     }
 
@@ -748,7 +748,7 @@ namespace Zenretra.UI {
       _customsFrom.Visible = imp; _expToggle.Visible = imp;
       foreach (Control c in _importBar.Controls)
         if (c is Label && ((Label)c).Text.StartsWith("Customs")) c.Visible = imp;
-      if (imp && _exp.Rows.Count == 0) _exp.NewLine();
+      if (imp && _expenseGrid.Rows.Count == 0) _expenseGrid.NewLine();
       if (imp) ShowExpToggle();
       // Recalculates because customs and the VAT override only count in import mode.
       if (!_loading) { for (int i = 0; i < _grid.Rows.Count; i++) RecalcRow(i); RecalcTotals(); }
@@ -761,7 +761,7 @@ namespace Zenretra.UI {
       else if (e.KeyCode == Keys.F3 && !_readOnly) { e.SuppressKeyPress = true; NewParty(); }
       else if (e.KeyCode == Keys.F4 && !_readOnly && _grid.ContainsFocus) { e.SuppressKeyPress = true; NewProduct(); }
       else if (e.KeyCode == Keys.Escape) { e.SuppressKeyPress = true; Close(); }
-      else if (e.KeyCode == Keys.Return && !_grid.ContainsFocus && !_exp.ContainsFocus && !_readOnly && !(ActiveControl is Button)) {
+      else if (e.KeyCode == Keys.Return && !_grid.ContainsFocus && !_expenseGrid.ContainsFocus && !_readOnly && !(ActiveControl is Button)) {
         e.SuppressKeyPress = true;
         // The mode is disabled for Cancelled and CashSales parties, so there is nothing to fill
         // between the party and the lines.
@@ -940,9 +940,9 @@ namespace Zenretra.UI {
       }
       if (_grid.Rows.Count == 0) _grid.NewLine();
 
-      _exp.Rows.Clear();
+      _expenseGrid.Rows.Clear();
       foreach (ExpenseLine x in _inv.Expenses) {
-        DataGridViewRow r = _exp.Rows[_exp.NewLine()];
+        DataGridViewRow r = _expenseGrid.Rows[_expenseGrid.NewLine()];
         r.Cells["lid"].Value = x.LedgerId.ToString();
         r.Cells["ledger"].Value = x.LedgerName;
         r.Cells["amount"].Value = x.Amount;
@@ -962,7 +962,7 @@ namespace Zenretra.UI {
       // called directly. Its ApplyKind rebuilds the mode list, which is why the saved mode and
       // bank are selected again afterwards.
       if (_inv.Id > 0) {
-        _party.SelectedValue = (long)_inv.PartyId;
+        _party.SelectedValue = _inv.PartyId;
         PartyChanged();
         if (_mode.Items.Contains(_inv.PaymentMode)) _mode.SelectedItem = _inv.PaymentMode;
         if (_inv.BankLedgerId.HasValue)
@@ -1113,19 +1113,19 @@ namespace Zenretra.UI {
     void PickExpenseLedger(int row, string col, string text) {
       if (_readOnly) return;
       DataRow led = Editors.PickLedger(this, text);
-      if (led == null) { _exp.Focus(); return; }
+      if (led == null) { _expenseGrid.Focus(); return; }
       _loading = true;
       if (col == "ledger") {
-        _exp.Rows[row].Cells["lid"].Value = Convert.ToString(led["id"]);
-        _exp.Rows[row].Cells["ledger"].Value = led["Ledger"];
+        _expenseGrid.Rows[row].Cells["lid"].Value = Convert.ToString(led["id"]);
+        _expenseGrid.Rows[row].Cells["ledger"].Value = led["Ledger"];
       } else {
-        _exp.Rows[row].Cells["pid"].Value = Convert.ToString(led["id"]);
-        _exp.Rows[row].Cells["paid"].Value = led["Ledger"];
+        _expenseGrid.Rows[row].Cells["pid"].Value = Convert.ToString(led["id"]);
+        _expenseGrid.Rows[row].Cells["paid"].Value = led["Ledger"];
       }
       _loading = false;
       RecalcTotals();
-      _exp.Focus();
-      _exp.GoTo(row, col == "ledger" ? "amount" : "paid");
+      _expenseGrid.Focus();
+      _expenseGrid.GoTo(row, col == "ledger" ? "amount" : "paid");
     }
 
     /// <summary>
@@ -1150,14 +1150,14 @@ namespace Zenretra.UI {
         }
       } catch { }
       // editing a saved bill: its own lines still hold stock, so add them back once
-      double self2;
-      if (_origQty.TryGetValue(pid + "|" + batch, out self2)) avail += self2;
+      double ownQty;
+      if (_origQty.TryGetValue(pid + "|" + batch, out ownQty)) avail += ownQty;
       bool lk = _loading; _loading = true;
       r.Cells["avail"].Value = Math.Round(avail, 3);
       // The 1e-9 tolerance stops floating-point noise from flagging a quantity equal to the stock.
-      bool short_ = EntryGrid.Num(r.Cells["qty"].Value) > avail + 1e-9;
-      r.Cells["avail"].Style.ForeColor = short_ ? Ui.Danger : Color.FromArgb(22, 101, 52);
-      r.Cells["avail"].Style.Font = short_ ? Ui.Bold : null;
+      bool notEnoughStock = EntryGrid.Num(r.Cells["qty"].Value) > avail + 1e-9;
+      r.Cells["avail"].Style.ForeColor = notEnoughStock ? Ui.Danger : Color.FromArgb(22, 101, 52);
+      r.Cells["avail"].Style.Font = notEnoughStock ? Ui.Bold : null;
       _loading = lk;
     }
 
@@ -1285,7 +1285,7 @@ namespace Zenretra.UI {
     List<ExpenseLine> Expenses() {
       var list = new List<ExpenseLine>();
       if (!ImportMode) return list;
-      foreach (DataGridViewRow r in _exp.Rows) {
+      foreach (DataGridViewRow r in _expenseGrid.Rows) {
         string lid = Convert.ToString(r.Cells["lid"].Value);
         string pid = Convert.ToString(r.Cells["pid"].Value);
         double amt = EntryGrid.Num(r.Cells["amount"].Value);
@@ -1348,7 +1348,7 @@ namespace Zenretra.UI {
       double? st = SupplierTotalValue;
       if (st == null) { _supCheck.Text = _supTotalBox.Text.Trim() == string.Empty ? string.Empty : "?"; _supCheck.ForeColor = Ui.Muted; return; }
       double diff = App.R2(total - st.Value);
-      if (Math.Abs(diff) < 0.01) { _supCheck.Text = "✔ matches"; _supCheck.ForeColor = Color.FromArgb(22, 163, 74); }
+      if (Math.Abs(diff) < 0.01) { _supCheck.Text = "✔ matches"; _supCheck.ForeColor = Ui.Success; }
       else { _supCheck.Text = "✖ differs by Rs " + Ui.N(Math.Abs(diff)); _supCheck.ForeColor = Ui.Danger; }
     }
 
@@ -1460,7 +1460,7 @@ namespace Zenretra.UI {
     /// </summary>
     void Save(bool andNew) {
       if (_grid.IsCurrentCellInEditMode) _grid.EndEdit();
-      if (_exp.IsCurrentCellInEditMode) _exp.EndEdit();
+      if (_expenseGrid.IsCurrentCellInEditMode) _expenseGrid.EndEdit();
       Collect();
       if (!IsSale && _inv.SupplierTotal != null && _inv.Lines.Count > 0) {
         // The total comes from a fresh Invoice of the collected lines and expenses, the same way

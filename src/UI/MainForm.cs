@@ -191,7 +191,7 @@ namespace Zenretra.UI
             // The top-down flow with wrapping off gives one vertical column of buttons.
             _menu = new FlowLayoutPanel { Dock = DockStyle.Fill, FlowDirection = FlowDirection.TopDown,
                                           WrapContents = false, AutoScroll = true, BackColor = Ui.Sidebar, Padding = new Padding(0, Ui.S(4), 0, 0) };
-            { FlowLayoutPanel x = _menu; x.AutoScroll = false; x.HorizontalScroll.Maximum = 0; x.HorizontalScroll.Visible = false; x.AutoScroll = true; }
+            _menu.AutoScroll = false; _menu.HorizontalScroll.Maximum = 0; _menu.HorizontalScroll.Visible = false; _menu.AutoScroll = true;
             // Fills _menu, registers every page factory and builds the menu bar, which needs those
             // factories.
             BuildMenu(_menu);
@@ -1155,17 +1155,17 @@ namespace Zenretra.UI
                 DateTime now = DateTime.Now;
                 // The date comes from NepaliDate.ToBS, followed by the weekday and the time. The
                 // 30-second timer below keeps the time current.
-                string right0 = NepaliDate.ToBS(now) + " (" + now.ToString("ddd") + ")      " + now.ToString("h:mm tt");
-                Size rs = TextRenderer.MeasureText(right0, Ui.F(9.5f));
+                string clockText = NepaliDate.ToBS(now) + " (" + now.ToString("ddd") + ")      " + now.ToString("h:mm tt");
+                Size rs = TextRenderer.MeasureText(clockText, Ui.F(9.5f));
                 // Start of the date text: bar width minus the text width minus 52 px, leaving room
                 // for the icon drawn at the far right.
-                int ri = _status.Width - rs.Width - Ui.S(52);
+                int clockX = _status.Width - rs.Width - Ui.S(52);
                 bool ro = License.ReadOnly, warn = License.Warn;
                 string lic = License.ShortText();
                 string ver = "v" + AppConfig.AppVersion;
                 Size ls = TextRenderer.MeasureText(lic, Ui.F(9.5f));
                 Size vs = TextRenderer.MeasureText(ver, Ui.F(9));
-                int verX = ri - Ui.S(52) - vs.Width;
+                int verX = clockX - Ui.S(52) - vs.Width;
                 int licX = verX - Ui.S(24) - ls.Width;
                 // The licence block is drawn only if it would start in the right half of the bar.
                 // Otherwise it would run into the left text, so it is skipped and its click area
@@ -1182,26 +1182,26 @@ namespace Zenretra.UI
                 }
                 else _licHit = Rectangle.Empty;
                 // central backup status
-                string bk = BackupStatusText();
-                if (bk != string.Empty)
+                string backupText = BackupStatusText();
+                if (backupText != string.Empty)
                 {
                     // The backup text goes between the end of the left text plus 30 px and the
                     // licence block, or the clock icon when there is no licence block, minus 14
                     // px. It is drawn only when that gap is over 90 px.
-                    int bv0 = Ui.S(38) + TextRenderer.MeasureText(leftText, Ui.F(9.5f)).Width + Ui.S(30);
-                    int bv1 = (_licHit.IsEmpty ? ri - Ui.S(26) : _licHit.Left) - Ui.S(14);
+                    int backupLeft = Ui.S(38) + TextRenderer.MeasureText(leftText, Ui.F(9.5f)).Width + Ui.S(30);
+                    int backupRight = (_licHit.IsEmpty ? clockX - Ui.S(26) : _licHit.Left) - Ui.S(14);
                     // Colour: accent while running; danger after an error, or when the last run is
                     // more than AutoBackup.Days + 1 days old; muted otherwise. Example: with Days
                     // 1, a last run 2.5 days ago is over 2, so it shows as danger.
                     Color c = AutoBackup.Running ? Gfx.Pill1 : (AutoBackup.LastError != string.Empty || (AutoBackup.LastRun.HasValue && (DateTime.Now - AutoBackup.LastRun.Value).TotalDays > AutoBackup.Days + 1) ? Ui.Danger : Ui.Muted);
-                    if (bv1 - bv0 > Ui.S(90))
+                    if (backupRight - backupLeft > Ui.S(90))
                     {
-                        Icons.Draw(g, "\uE753", string.Empty, new Rectangle(bv0 - Ui.S(22), 0, Ui.S(20), h), c, 10);
-                        TextRenderer.DrawText(g, bk, Ui.F(9), new Rectangle(bv0, 0, bv1 - bv0, h), c, TextFormatFlags.EndEllipsis | TextFormatFlags.NoPrefix | TextFormatFlags.VerticalCenter);
+                        Icons.Draw(g, "\uE753", string.Empty, new Rectangle(backupLeft - Ui.S(22), 0, Ui.S(20), h), c, 10);
+                        TextRenderer.DrawText(g, backupText, Ui.F(9), new Rectangle(backupLeft, 0, backupRight - backupLeft, h), c, TextFormatFlags.EndEllipsis | TextFormatFlags.NoPrefix | TextFormatFlags.VerticalCenter);
                     }
                 }
-                Icons.Draw(g, "\uE787", string.Empty, new Rectangle(ri - Ui.S(26), 0, Ui.S(20), h), Ui.Text, 10f);
-                TextRenderer.DrawText(g, right0, Ui.F(9.5f), new Point(ri, (h - rs.Height) / 2), Ui.Text, TextFormatFlags.NoPrefix);
+                Icons.Draw(g, "\uE787", string.Empty, new Rectangle(clockX - Ui.S(26), 0, Ui.S(20), h), Ui.Text, 10f);
+                TextRenderer.DrawText(g, clockText, Ui.F(9.5f), new Point(clockX, (h - rs.Height) / 2), Ui.Text, TextFormatFlags.NoPrefix);
                 Icons.Draw(g, "\uE7F4", string.Empty, new Rectangle(_status.Width - Ui.S(40), 0, Ui.S(24), h), Ui.Text, 11f);
             };
             // Only administrators get the hand cursor and the jump to the licence page from the

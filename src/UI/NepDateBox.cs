@@ -122,8 +122,7 @@ namespace Zenretra.UI
             using (BsCalendar cal = new BsCalendar(_value))
             {
                 // Places the popup just below this control, in screen coordinates.
-                Point p = PointToScreen(new Point(0, Height));
-                cal.Location = p;
+                cal.Location = PointToScreen(new Point(0, Height));
                 if (cal.ShowDialog(FindForm()) == DialogResult.OK) SetValue(cal.Selected, true);
             }
             _bs.Focus();

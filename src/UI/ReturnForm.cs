@@ -289,7 +289,7 @@ namespace Zenretra.UI
             // Captured at Shown, after LoadLines has put a saved note's quantities into the grid,
             // so those count as unchanged.
             Shown += delegate { _openQty = TotalQty(); if (!_readOnly) { if (_inv.Id == 0) _bill.Focus(); else FocusQty(); } };
-            if (_inv.Cancelled) { var cb = new Label { Dock = DockStyle.Top, Height = Ui.S(34), Text = "   " + InvoiceEdit.CancelledText(_inv), Font = Ui.F(10.5f, FontStyle.Bold), ForeColor = Color.White, BackColor = Ui.Danger, TextAlign = ContentAlignment.MiddleLeft, UseMnemonic = false }; Controls.Add(cb); }
+            if (_inv.Cancelled) { Controls.Add(new Label { Dock = DockStyle.Top, Height = Ui.S(34), Text = "   " + InvoiceEdit.CancelledText(_inv), Font = Ui.F(10.5f, FontStyle.Bold), ForeColor = Color.White, BackColor = Ui.Danger, TextAlign = ContentAlignment.MiddleLeft, UseMnemonic = false }); }
         }
 
         private bool IsSales { get { return _type == "SR"; } }

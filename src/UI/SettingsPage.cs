@@ -241,7 +241,7 @@ namespace Zenretra.UI
                 // Computed before use_calendar and use_expiry are written below, so it compares
                 // the checkboxes with the values in effect when this save began. The sidebar is
                 // rebuilt only when one of them differs.
-                bool themeChanged = _uCal.Checked != App.UseCalendar || _uExpiry.Checked != App.UseExpiry;
+                bool sidebarChanged = _uCal.Checked != App.UseCalendar || _uExpiry.Checked != App.UseExpiry;
                 App.SetSetting("company_phone", _phone.Text.Trim());
                 App.SetSetting("company_mobile", _mobile.Text.Trim());
                 App.SetSetting("print_contact", _pContact.Checked ? "1" : "0");
@@ -277,7 +277,7 @@ namespace Zenretra.UI
                 if (mf != null)
                 {
                     mf.UpdateCompanyChip();
-                    if (themeChanged) mf.RebuildSidebar();
+                    if (sidebarChanged) mf.RebuildSidebar();
                     mf.RefreshNotifications();
                 }
                 Ui.Info("Settings saved.");

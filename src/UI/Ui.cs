@@ -403,8 +403,7 @@ namespace Zenretra.UI
             menu.Items.Add("Save as Excel", null, delegate { Export(build, ".xlsx"); });
             // The cursor's screen position is turned into owner client coordinates so the menu
             // opens where the user clicked.
-            Point p = owner.PointToClient(Cursor.Position);
-            menu.Show(owner, p);
+            menu.Show(owner, owner.PointToClient(Cursor.Position));
         }
 
         // Right-click menu to preview a single letter or save all given letters as one PDF.

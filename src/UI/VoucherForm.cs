@@ -86,7 +86,7 @@ namespace Zenretra.UI
             _grid.AddCol("lnarr", "Line narration", 180);
             // The hidden lid column stores the ledger id as a string; an empty string means no
             // ledger has been picked, and Collect, ShowLedger and CanLeaveRow all test for that.
-            var hid = _grid.AddCol("lid", "lid", 10, true); hid.Visible = false;
+            _grid.AddCol("lid", "lid", 10, true).Visible = false;
             _grid.LookupRequested += (row, col, text) => PickLedger(row, text);
             // When a user edits an amount, OnAmount may clear the opposite cell. That write is
             // made under _loading, so it does not fire this handler a second time.

@@ -62,7 +62,7 @@ namespace Zenretra.UI
             _month = Ui.Combo(110, false);
             // Items are boxed ints, so Render can select one with SelectedItem = _y because boxed
             // ints compare by value.
-            for (int y = 2000; y <= NepaliDate.MaxYear; y++) _year.Items.Add(y);
+            for (int y = NepaliDate.FirstYear; y <= NepaliDate.MaxYear; y++) _year.Items.Add(y);
             _month.Items.AddRange(NepaliDate.Months);
             _year.SelectedIndexChanged += (s, e) => { if (!_loading) { _y = (int)_year.SelectedItem; Render(); } };
             _month.SelectedIndexChanged += (s, e) => { if (!_loading) { _m = _month.SelectedIndex + 1; Render(); } };
@@ -87,14 +87,14 @@ namespace Zenretra.UI
         /// <summary>
         /// Callers pass +1 or -1, so a single wrap step is enough: at month 12 of 2080, Step(1)
         /// gives month 13, which wraps to month 1 of 2081. The result is then clamped to the range
-        /// from Baisakh 2000 to the last month of NepaliDate.MaxYear.
+        /// from Baisakh of NepaliDate.FirstYear to the last month of NepaliDate.MaxYear.
         /// </summary>
         void Step(int months)
         {
             _m += months;
             if (_m < 1) { _m = 12; _y--; }
             if (_m > 12) { _m = 1; _y++; }
-            if (_y < 2000) { _y = 2000; _m = 1; }
+            if (_y < NepaliDate.FirstYear) { _y = NepaliDate.FirstYear; _m = 1; }
             if (_y > NepaliDate.MaxYear) { _y = NepaliDate.MaxYear; _m = 12; }
             Render();
         }
@@ -154,7 +154,7 @@ namespace Zenretra.UI
     public class OpeningPage : Page
     {
         DataGridView _ledgers, _stock;
-        DataTable _lt, _st;
+        DataTable _ledgerTable, _stockTable;
         Label _status;
         TextBox _search;
         /// <summary>
@@ -163,7 +163,7 @@ namespace Zenretra.UI
         /// </summary>
         bool _dirty;
         Label _state;
-        Button _final, _unlock, _saveBtn;
+        Button _finalizeBtn, _unlock, _saveBtn;
 
         public OpeningPage() : base("Opening Balances", "Enter balances on the day you start using BRANOLIO. Save as DRAFT while checking (drafts are not posted to accounts). The main user FINALIZES when debit + opening stock = credit.")
         {
@@ -172,7 +172,7 @@ namespace Zenretra.UI
             // The Save button is added when there is no session or when the session is admin.
             // Finalize and Unlock below require an admin session.
             if (App.Session == null || App.Session.IsAdmin) bar.Controls.Add(_saveBtn);
-            _final = Ui.Btn("Finalize & Post", Ui.BtnKind.Success, (s, e) => DoFinalize());
+            _finalizeBtn = Ui.Btn("Finalize & Post", Ui.BtnKind.Success, (s, e) => DoFinalize());
             _unlock = Ui.Btn("Unlock", Ui.BtnKind.Danger, (s, e) =>
             {
                 // Unlocking leaves the posted figures in place until the next finalize, as the
@@ -180,7 +180,7 @@ namespace Zenretra.UI
                 if (!Ui.Confirm("Unlock the finalized opening balances?\nThey stay posted until you finalize again.")) return;
                 if (Ui.Try(OpeningService.Unlock)) RefreshData();
             });
-            if (App.Session != null && App.Session.IsAdmin) { bar.Controls.Add(_final); bar.Controls.Add(_unlock); }
+            if (App.Session != null && App.Session.IsAdmin) { bar.Controls.Add(_finalizeBtn); bar.Controls.Add(_unlock); }
             bar.Controls.Add(Ui.Btn("Reload", Ui.BtnKind.Secondary, (s, e) => { if (_dirty && !Ui.Confirm("Discard unsaved changes?")) return; RefreshData(); }));
             bar.Controls.Add(Ui.Lbl("   Search:"));
             _search = Ui.Txt(200); _search.TextChanged += (s, e) => Filter();
@@ -192,10 +192,10 @@ namespace Zenretra.UI
             _stock = MakeGrid();
 
             var tabs = new TabControl { Dock = DockStyle.Fill, Font = Ui.Body, Padding = new Point(Ui.S(14), Ui.S(5)) };
-            var p1 = new TabPage("Ledger balances (assets, liabilities, capital, parties)") { BackColor = Color.White, Padding = new Padding(Ui.S(6)) };
-            var p2 = new TabPage("Opening stock (product-wise)") { BackColor = Color.White, Padding = new Padding(Ui.S(6)) };
-            p1.Controls.Add(_ledgers); p2.Controls.Add(_stock);
-            tabs.TabPages.Add(p1); tabs.TabPages.Add(p2);
+            var ledgerTab = new TabPage("Ledger balances (assets, liabilities, capital, parties)") { BackColor = Color.White, Padding = new Padding(Ui.S(6)) };
+            var stockTab = new TabPage("Opening stock (product-wise)") { BackColor = Color.White, Padding = new Padding(Ui.S(6)) };
+            ledgerTab.Controls.Add(_ledgers); stockTab.Controls.Add(_stock);
+            tabs.TabPages.Add(ledgerTab); tabs.TabPages.Add(stockTab);
 
             _status = new Label { Dock = DockStyle.Bottom, Height = Ui.S(40), Font = Ui.F(11, FontStyle.Bold), TextAlign = ContentAlignment.MiddleLeft, Padding = new Padding(Ui.S(6), 0, 0, 0) };
             Body.Controls.Add(tabs); Body.Controls.Add(_status); Body.Controls.Add(bar);
@@ -242,12 +242,12 @@ namespace Zenretra.UI
 
         public override void RefreshData()
         {
-            _lt = new DataTable();
-            _lt.Columns.Add("id", typeof(long));
-            _lt.Columns.Add("Ledger");
-            _lt.Columns.Add("Group");
-            _lt.Columns.Add("Debit", typeof(double));
-            _lt.Columns.Add("Credit", typeof(double));
+            _ledgerTable = new DataTable();
+            _ledgerTable.Columns.Add("id", typeof(long));
+            _ledgerTable.Columns.Add("Ledger");
+            _ledgerTable.Columns.Add("Group");
+            _ledgerTable.Columns.Add("Debit", typeof(double));
+            _ledgerTable.Columns.Add("Credit", typeof(double));
             var ldict = OpeningService.DraftLedgers();
             var sdict = OpeningService.DraftStock();
             // Only balance-sheet ledgers are listed. The STOCK_OB and RETAINED system ledgers are
@@ -259,27 +259,27 @@ namespace Zenretra.UI
                 // A saved draft value wins over the ledger's stored opening. The net is positive
                 // for debit, so -5000 fills Credit with 5000, and 0 leaves both cells empty.
                 if (!ldict.TryGetValue(l.Id, out net)) net = l.OpeningNetDr;
-                _lt.Rows.Add(l.Id, l.Name, l.GroupName,
+                _ledgerTable.Rows.Add(l.Id, l.Name, l.GroupName,
                     net > 0 ? (object)net : DBNull.Value,
                     net < 0 ? (object)(-net) : DBNull.Value);
             }
-            _lt.DefaultView.Sort = "Group, Ledger";
-            _ledgers.DataSource = _lt.DefaultView;
+            _ledgerTable.DefaultView.Sort = "Group, Ledger";
+            _ledgers.DataSource = _ledgerTable.DefaultView;
 
             // Value is computed by SQL here, but Recalc keeps it equal to the rounded Qty times
             // Rate after every edit.
-            _st = App.Db.Query("SELECT id, code AS Code, name AS Product, unit AS Unit, opening_stock AS Qty, opening_rate AS Rate, opening_stock * opening_rate AS Value FROM products WHERE active=1 ORDER BY name");
+            _stockTable = App.Db.Query("SELECT id, code AS Code, name AS Product, unit AS Unit, opening_stock AS Qty, opening_rate AS Rate, opening_stock * opening_rate AS Value FROM products WHERE active=1 ORDER BY name");
             // The query result is copied into columns with fixed types, so grid edits are parsed
             // as doubles and Convert and N read them as numbers.
-            _st = Retype(_st);
-            foreach (DataRow r in _st.Rows)
+            _stockTable = Retype(_stockTable);
+            foreach (DataRow r in _stockTable.Rows)
             {
                 double[] v;
                 // A draft entry holds {qty, rate}; when one exists, it replaces the product's
                 // stored opening figures.
                 if (sdict.TryGetValue((long)r["id"], out v)) { r["Qty"] = v[0]; r["Rate"] = v[1]; r["Value"] = App.R2(v[0] * v[1]); }
             }
-            _stock.DataSource = _st.DefaultView;
+            _stock.DataSource = _stockTable.DefaultView;
 
             bool final = OpeningService.IsFinal;
             _state.Text = final ? "FINALIZED (locked)" : (OpeningService.HasDraft ? "DRAFT - not yet posted" : "Draft mode - not finalized");
@@ -288,7 +288,7 @@ namespace Zenretra.UI
             // disabled, and only Unlock stays enabled.
             _ledgers.ReadOnly = final; _stock.ReadOnly = final;
             _saveBtn.Enabled = !final;
-            _final.Enabled = !final;
+            _finalizeBtn.Enabled = !final;
             _unlock.Enabled = final;
             _dirty = false;
             Recalc();
@@ -315,25 +315,25 @@ namespace Zenretra.UI
             // Single quotes are doubled so the search text stays inside the quoted DataView
             // expression. An empty query clears both filters.
             string q = _search.Text.Trim().Replace("'", "''");
-            if (_lt != null) _lt.DefaultView.RowFilter = q == "" ? "" : "Ledger LIKE '%" + q + "%' OR Group LIKE '%" + q + "%'";
-            if (_st != null) _st.DefaultView.RowFilter = q == "" ? "" : "Product LIKE '%" + q + "%' OR Code LIKE '%" + q + "%'";
+            if (_ledgerTable != null) _ledgerTable.DefaultView.RowFilter = q == "" ? "" : "Ledger LIKE '%" + q + "%' OR Group LIKE '%" + q + "%'";
+            if (_stockTable != null) _stockTable.DefaultView.RowFilter = q == "" ? "" : "Product LIKE '%" + q + "%' OR Code LIKE '%" + q + "%'";
         }
 
         /// <summary>
         /// Treats null or DBNull (an empty cell) as 0, so blank debit, credit, qty or rate cells
         /// add nothing.
         /// </summary>
-        static double N(object o) { return o == null || o is DBNull ? 0 : Convert.ToDouble(o); }
+        static double Num(object o) { return o == null || o is DBNull ? 0 : Convert.ToDouble(o); }
         void Recalc()
         {
-            if (_lt == null || _st == null) return;
+            if (_ledgerTable == null || _stockTable == null) return;
             // Every row counts, including rows hidden by the search filter, because the loops read
             // Rows and not DefaultView.
             double dr = 0, cr = 0, st = 0;
-            foreach (DataRow r in _lt.Rows) { dr += N(r["Debit"]); cr += N(r["Credit"]); }
+            foreach (DataRow r in _ledgerTable.Rows) { dr += Num(r["Debit"]); cr += Num(r["Credit"]); }
             // Stock value is the sum of R2(qty × rate) per row; Value is written only when it
             // differs, so repeated calls change nothing.
-            foreach (DataRow r in _st.Rows) { st += App.R2(N(r["Qty"]) * N(r["Rate"])); if (N(r["Value"]) != App.R2(N(r["Qty"]) * N(r["Rate"]))) r["Value"] = App.R2(N(r["Qty"]) * N(r["Rate"])); }
+            foreach (DataRow r in _stockTable.Rows) { st += App.R2(Num(r["Qty"]) * Num(r["Rate"])); if (Num(r["Value"]) != App.R2(Num(r["Qty"]) * Num(r["Rate"]))) r["Value"] = App.R2(Num(r["Qty"]) * Num(r["Rate"])); }
             // The rule is debit + stock = credit. With debit 100000, stock 20000 and credit
             // 115000, diff is 5000, which is shown as more debit; anything below 0.005 counts as
             // tallied.
@@ -352,17 +352,17 @@ namespace Zenretra.UI
         {
             led = new Dictionary<long, double>();
             stk = new Dictionary<long, double[]>();
-            foreach (DataRow r in _lt.Rows)
+            foreach (DataRow r in _ledgerTable.Rows)
             {
-                double d = N(r["Debit"]), c = N(r["Credit"]);
+                double d = Num(r["Debit"]), c = Num(r["Credit"]);
                 // These exceptions are thrown inside the Ui.Try lambda in SaveDraftNow, so a false
                 // result from Ui.Try stops both Save and DoFinalize.
                 if (d < 0 || c < 0) throw new BizException("Amounts cannot be negative (" + r["Ledger"] + ").");
                 if (d > 0 && c > 0) throw new BizException("Enter either debit or credit for " + r["Ledger"] + ", not both.");
                 led[(long)r["id"]] = d - c;
             }
-            foreach (DataRow r in _st.Rows)
-                stk[(long)r["id"]] = new[] { N(r["Qty"]), N(r["Rate"]) };
+            foreach (DataRow r in _stockTable.Rows)
+                stk[(long)r["id"]] = new[] { Num(r["Qty"]), Num(r["Rate"]) };
         }
 
         bool SaveDraftNow()
