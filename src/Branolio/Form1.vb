@@ -298,6 +298,7 @@ Public Class Form1
 
 #Region "成績を見る"
     Private Sub Menu_Seiseki_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Menu_Seiseki.Click
+        Dim Machi As Boolean = False
 
         If Cnt = 0 Then
             MsgBox("まだ一度も暗算をしていません ", MsgBoxStyle.Information, "リクエストに応えられません")
@@ -305,16 +306,18 @@ Public Class Form1
         End If
 
         ' A problem that was set but not yet judged is dropped from the count, so the results show
-        ' only judged rows. Cnt stays lowered afterwards.
+        ' only judged rows. Cnt is raised again afterwards, so its answer keeps its own row.
         If Hantei(Cnt) <> "○" And Hantei(Cnt) <> "×" Then
             If Cnt > 1 Then
                 Cnt = Cnt - 1
+                Machi = True
             Else
                 MsgBox("データがありません")
                 Exit Sub
             End If
         End If
         Form2.ShowDialog(Me)
+        If Machi Then Cnt = Cnt + 1
 
     End Sub
 #End Region

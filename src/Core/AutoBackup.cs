@@ -113,7 +113,7 @@ namespace Zenretra.Core
                 string s = AppConfig.Get("autobk_pass") ?? "";
                 if (s == "") return "";
                 // A value that is not valid base64 or cannot be unprotected for this Windows user
-                // also reads as "" through the catch, so backups then fall back to a plain .zip.
+                // also reads as "" through the catch; Run then refuses to back up.
                 try { return Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(s), Entropy, DataProtectionScope.CurrentUser)); }
                 catch { return ""; }
             }
@@ -213,8 +213,11 @@ namespace Zenretra.Core
                 if (!Directory.Exists(root) && Directory.Exists(legacy)) { try { Directory.Move(legacy, root); } catch { root = legacy; } }
                 Directory.CreateDirectory(root);
                 // Read once so every company in this run uses the same password; "" means plain
-                // .zip output.
+                // .zip output. A stored password that can't be read stops the run rather than
+                // writing unencrypted copies.
                 string pass = Password;
+                if (pass == "" && (AppConfig.Get("autobk_pass") ?? "") != "")
+                    throw new BizException("The backup password can't be read for this Windows user. Set it again on the Backup page.");
                 List<CompanyInfo> companies = CompanyService.List();
                 r.Companies = companies.Count;
                 // n counts every listed company, including skipped ones, so the progress text

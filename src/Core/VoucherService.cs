@@ -150,12 +150,13 @@ namespace Zenretra.Core
             App.Db.InTransaction(() =>
             {
                 // Reloads the stored voucher and applies the guards to it before the UPDATE, so a
-                // voucher that is a cheque clearance, comes from a bill, or sits in a closed year
-                // is refused even if the caller's object claims otherwise.
+                // voucher that is an opening, a cheque clearance, comes from a bill, or sits in a
+                // closed year is refused even if the caller's object claims otherwise.
                 if (v.Id > 0)
                 {
                     Voucher cur = Load(v.Id);
                     if (cur == null) throw new BizException("Voucher no longer exists.");
+                    if (cur.IsOpening) throw new BizException("The opening voucher is created by Year-end Close. Run 'Year-end Close' on the previous year again to refresh it.");
                     if (cur.IsChequeEntry)
                         throw new BizException("This voucher records a cheque clearance / bounce. Use 'Undo' on the Cheques page instead.");
                     Zenretra.Core.ChequeService.EnsureEditable(App.Db.Scalar("SELECT cheque_id FROM vouchers WHERE id=?", v.Id));

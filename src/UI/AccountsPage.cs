@@ -173,15 +173,14 @@ namespace Zenretra.UI
                     // Matched by value against the "Dr" and "Cr" items.
                     typ.SelectedItem = existing["opening_type"];
                 }
-                // For an existing ledger, finalized openings lock both opening fields. Otherwise
-                // the tree's selected group is preselected, and because this runs after the loaded
-                // group is set, it replaces that group whenever both apply.
+                // For an existing ledger, finalized openings lock both opening fields. A new ledger
+                // gets the tree's selected group preselected; an existing one keeps its own group.
                 if (OpeningService.IsFinal && existing != null)
                 {
                     ob.Enabled = false; typ.Enabled = false;
                     f.Note("Opening balances are finalized. The Admin can correct them in Opening Balances (Unlock, edit, Finalize).");
                 }
-                else if (_groupFilter > 0)
+                else if (_groupFilter > 0 && existing == null)
                     foreach (Item it in grp.Items) if (it.Id == _groupFilter) grp.SelectedItem = it;
                 // The save handler's result is whatever Ui.Try returns for the validation and save
                 // below.

@@ -215,6 +215,8 @@ namespace Zenretra.UI
 
         void Reload(string select = null)
         {
+            // A tile to select must not be hidden by the search text.
+            if (select != null) _search.Text = string.Empty;
             // A failing read leaves an empty list and shows the error, so the form still opens
             // with the empty-state message.
             try { _all = CompanyService.List(); }

@@ -363,6 +363,8 @@ namespace Zenretra.UI
             // Each label gets an equal group width. The two bars take 32% of it each, the first
             // starts 16% in, and the second follows 3 pixels later.
             float groupW = (float)(right - left) / n, bar = groupW * 0.32f;
+            // Bars are clipped at the baseline, whatever their corner radius.
+            g.SetClip(Rectangle.FromLTRB(left, 0, right, baseline + 1));
             for (int i = 0; i < n; i++)
             {
                 float x = left + i * groupW + groupW * 0.16f;
@@ -371,10 +373,11 @@ namespace Zenretra.UI
                 float ha = (float)((baseline - padT) * _sales[i] / axisMax), hb = (float)((baseline - padT) * _purchases[i] / axisMax);
                 int r = Math.Max(2, (int)(bar / 3f));
                 // Each bar rectangle extends r below the baseline so its rounded bottom corners
-                // fall outside the plot, where the strip painted afterwards covers them.
+                // fall outside the plot, where the clip cuts them off.
                 if (ha >= 1) Gfx.FillRound(g, new Rectangle((int)x, (int)(baseline - ha), (int)bar, (int)ha + r), r, Color.FromArgb(96, 125, 255), SalesColor, 90f);
                 if (hb >= 1) Gfx.FillRound(g, new Rectangle((int)(x + bar + 3), (int)(baseline - hb), (int)bar, (int)hb + r), r, Color.FromArgb(185, 150, 255), PurchaseColor, 90f);
             }
+            g.ResetClip();
             // labels — shortened when they do not fit the group width
             for (int i = 0; i < n; i++)
             {
@@ -385,8 +388,7 @@ namespace Zenretra.UI
                 TextRenderer.DrawText(g, lab, F, new Rectangle((int)(left + i * groupW), baseline + 6, (int)groupW, 16),
                     Ui.Muted, TextFormatFlags.HorizontalCenter | TextFormatFlags.NoPrefix | TextFormatFlags.SingleLine);
             }
-            // This background strip hides the rounded bar bottoms below the baseline, so it must
-            // come after the bars, and the axis line is drawn over it.
+            // A background strip lies under the baseline, and the axis line is drawn over it.
             using (var bg = new SolidBrush(BackColor)) g.FillRectangle(bg, left, baseline + 1, right - left, Ui.S(4));
             using (var ax = new Pen(Color.FromArgb(203, 213, 225))) g.DrawLine(ax, left, baseline, right, baseline);
 

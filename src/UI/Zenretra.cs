@@ -313,8 +313,9 @@ namespace Zenretra.UI
         void Filter()
         {
             // Single quotes are doubled so the search text stays inside the quoted DataView
-            // expression. An empty query clears both filters.
-            string q = _search.Text.Trim().Replace("'", "''");
+            // expression, and [, % and * are bracketed so LIKE takes them as plain characters.
+            // An empty query clears both filters.
+            string q = _search.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]");
             if (_ledgerTable != null) _ledgerTable.DefaultView.RowFilter = q == "" ? "" : "Ledger LIKE '%" + q + "%' OR Group LIKE '%" + q + "%'";
             if (_stockTable != null) _stockTable.DefaultView.RowFilter = q == "" ? "" : "Product LIKE '%" + q + "%' OR Code LIKE '%" + q + "%'";
         }

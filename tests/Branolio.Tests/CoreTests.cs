@@ -1,14 +1,18 @@
 /*
  * The core services on a fresh company: bills move stock and ledger balances, nested transactions
- * roll back as one, a backup validates and restores, permissions refuse an Accountant, and the
- * opening balances post only when they tally and then lock the ledger's opening.
+ * roll back as one, a backup validates and restores, permissions refuse an Accountant, the
+ * opening balances post only when they tally and then lock the ledger's opening, and the opening
+ * voucher that Year-end Close writes can't be edited.
  */
 using System;
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
 using Xunit;
 using Zenretra.Core;
+using Zenretra.UI;
 
 namespace Branolio.Tests
 {
@@ -110,6 +114,19 @@ namespace Branolio.Tests
             string junk = Path.Combine(TestEnv.Root, "junk.db");
             File.WriteAllText(junk, "SQLite format 3\0 but not a database at all, just text");
             Assert.NotNull(BackupService.Validate(junk));
+
+            // A stored auto-backup password that can't be unprotected stops the run instead of
+            // writing plain .zip copies.
+            AutoBackup.Folder = Path.Combine(TestEnv.Root, "auto");
+            Directory.CreateDirectory(AutoBackup.Folder);
+            AppConfig.Set("autobk_pass", Convert.ToBase64String(new byte[] { 1, 2, 3, 4 }));
+            try
+            {
+                AutoBackup.Result r = AutoBackup.Run(true, null);
+                Assert.Equal(0, r.Done);
+                Assert.Contains("password", AutoBackup.LastError);
+            }
+            finally { AutoBackup.Folder = ""; AppConfig.Set("autobk_pass", ""); }
         }
 
         [Fact]
@@ -157,6 +174,30 @@ namespace Branolio.Tests
             OpeningService.Unlock();
             Accounting.SaveLedger(cash, (string)c["name"], (long)c["group_id"], 2000, "Dr");
             Assert.Equal(2000, App.Db.ScalarDouble("SELECT opening_balance FROM ledgers WHERE id=?", cash));
+
+            // The page's search takes % and * as plain characters.
+            OpeningPage page = new OpeningPage();
+            page.RefreshData();
+            ((TextBox)typeof(OpeningPage).GetField("_search", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(page)).Text = "Cash 5% *";
+            Assert.Empty(((DataTable)typeof(OpeningPage).GetField("_ledgerTable", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(page)).DefaultView);
+        }
+
+        [Fact]
+        public void Year_end_close_writes_the_opening_voucher_that_no_edit_may_change()
+        {
+            TestEnv.NewCompany();
+            long capital = Accounting.LedgerByKey(App.Db, "CAPITAL_AC");
+            long furniture = Accounting.SaveLedger(0, "Furniture", App.Db.ScalarLong("SELECT id FROM account_groups WHERE system_key='FIXED'"), 0, "Dr");
+            OpeningService.SaveDraft(new Dictionary<long, double> { { furniture, 1000 }, { capital, -1000 } }, new Dictionary<long, double[]>());
+            OpeningService.Finalize();
+            Accounting.CloseYear(App.Session.Fy.Id);
+            Voucher ob = VoucherService.Load(App.Db.ScalarLong("SELECT id FROM vouchers WHERE is_opening=1"));
+            Assert.Equal(1000, ob.Lines.Find(l => l.LedgerId == furniture).Dr);
+
+            ob.IsOpening = false;
+            ob.Narration = "edited";
+            Assert.Throws<BizException>(() => VoucherService.Save(ob));
+            Assert.StartsWith("Opening balances", (string)App.Db.Scalar("SELECT narration FROM vouchers WHERE id=?", ob.Id));
         }
     }
 }

@@ -1,10 +1,12 @@
 /*
- * The design choice kept per user, the icon fallback text, and the order of section cards.
+ * The design choice kept per user, the icon fallback text, the order of section cards, and the
+ * chart's bars ending at its axis.
  * AppConfig writes under the application-data folder, so the tests call TestEnv.Init first, which
  * points it at a temp folder and refuses to run against any other folder. Drawing text and
  * creating controls needs a display under Mono (xvfb-run).
  */
 using System;
+using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using Xunit;
@@ -79,6 +81,20 @@ namespace Branolio.Tests
             Assert.Equal(0, first.Top);
             Assert.True(first.Bottom < second.Top);
             Assert.True(second.Bottom < third.Top);
+        }
+
+        [Fact]
+        public void Wide_chart_bars_stop_at_the_axis()
+        {
+            using (BarChart c = new BarChart { Size = new Size(1200, 300) })
+            using (Bitmap bmp = new Bitmap(1200, 300))
+            {
+                c.SetData(new List<string> { "Shrawan" }, new List<double> { 900 }, new List<double> { 900 });
+                c.DrawToBitmap(bmp, new Rectangle(0, 0, 1200, 300));
+                int left = Ui.S(52), baseline = 300 - Ui.S(26), x = left + (1200 - Ui.S(10) - left) / 4;
+                Assert.NotEqual(Color.White.ToArgb(), bmp.GetPixel(x, baseline - 10).ToArgb());
+                Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(x, baseline + Ui.S(4) + 3).ToArgb());
+            }
         }
     }
 }

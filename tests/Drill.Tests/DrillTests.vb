@@ -97,6 +97,12 @@ Public Class DrillTests
         f.ComboBox2.SelectedIndex = 0
         JidouTojiru(Global.My.MyProject.Forms.Form2, Sub() Hyouji = Cnt)
         For i As Integer = 1 To 10
+            If i = 3 Then
+                ' 現在の成績 while problem 3 waits for its answer shows the two judged rows.
+                f.Button1.PerformClick()
+                f.Menu_Seiseki.PerformClick()
+                Assert.Equal(2, Hyouji)
+            End If
             Toku(f, i <> 4, op)
         Next
         Assert.Equal(10, Hyouji)                 ' the results opened by themselves after 10
